@@ -1,5 +1,5 @@
 Option Strict Off
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 
 Partial Public Class DisplaySystem_TVFullScreen
     Inherits System.Web.UI.Page

@@ -1,8 +1,8 @@
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Collections.Generic
-Imports Cylaza.Sysatro.CAS.Core
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Web.HttpContext
 Imports System.IO
 Imports System.Web.HttpServerUtility

@@ -1,4 +1,4 @@
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 
 Partial Public Class DisplaySystem_TVFullScreen
     Inherits System.Web.UI.Page
