@@ -25,7 +25,7 @@ Public Class GenFunction
             page.Items("RunScript") = CInt(page.Items("RunScript")) + 1
             key = "RunScript" & page.Items("RunScript")
         End If
-        ScriptManager.RegisterStartupScript(page, page.GetType(), key, script, True)
+        ScriptManager.RegisterStartupScript(page, page.GetType(), key, "<script type=""text/javascript"">" & script & "</script>", False)
     End Sub
 
     ''' <summary>Appends a line to the day's log file in the LogFolder setting.</summary>

@@ -66,7 +66,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                     ' still fires.
                     If (dtDisplayUnit.Rows(0)("TDC_TOKENVIEW") = "Y") Then
 
-                        ltTokenTextew = ltTokenTextew + "<div  class='MainDiv OPMainDiv changeHeightOP' >"
+                        ltTokenTextew = ltTokenTextew + "<div id='clsOPTokenDetails" + System.Web.HttpUtility.HtmlEncode(Token) + "' class='MainDiv OPMainDiv changeHeightOP' >"
 
                         ltTokenTextew = ltTokenTextew + "<div  id='TokenViewDiv'  style='float:left;' class='TokenViewDiv TokenViewOP'>"
 
