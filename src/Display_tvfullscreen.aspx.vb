@@ -613,6 +613,7 @@ Partial Class DisplaySystem_TVFullScreen
                                     tbl = tbl + "</tr>"
 
                                     tbl = tbl + "</table>"
+                                    tbl = tbl + "</div>"
 
 
                                 End If
@@ -701,6 +702,7 @@ Partial Class DisplaySystem_TVFullScreen
                                 tbl = tbl + "</div>"
                                 If dt.Rows(count)("TDC_PID") = "Y" Or dt.Rows(count)("TDC_PNAME") = "Y" Or dt.Rows(count)("TDC_PGENDERAGE") = "Y" Then
                                     tbl = tbl + "<div id='divptnameid' style='float:left;' class='PatientNameDiv'>"
+                                    tbl = tbl + "</div>"
                                     tbl = tbl + "</div>"
                                 End If
 

@@ -3,6 +3,7 @@
 <html>
 <head runat="server">
     <title>Queue display</title>
+    <link rel="icon" href="data:," />
     <style type="text/css">
         html, body { margin: 0; height: 100%; background: #fff; font-family: Arial, sans-serif; overflow: hidden; }
         .divhead { background: #1f4e79; color: #fff; font-size: 2em; text-align: center; padding: 0.3em; }
@@ -66,6 +67,7 @@
         }
         $(function () {
             $('#btnFullscreen').click(function () {
+                if (navigator.userActivation && !navigator.userActivation.isActive) return;
                 var page = document.documentElement, request = page.requestFullscreen && page.requestFullscreen();
                 if (request && request.catch) request.catch(function () { });
             });

@@ -293,6 +293,7 @@ Partial Class DisplaySystem_TVFullScreen
                                     End If
                                     sMsg = sMsg & "</div>"
                                 End If
+                                sMsg = sMsg & "</div>"
                                 sMsg = sMsg & "<div class='divTvNormal' style='height:5px;background-color:white;'></div>"
                             Else
                                 ' Next-token layout: one block per room, with that doctor's
