@@ -250,6 +250,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                     mediaWindow.Visible = False
                 End If
                 _genFun.RunScript(Me, "$('#videot').css('width','100%');$('#videot').css('height','100%')", True)
+                uplDetail.Update()
 
             End If
 

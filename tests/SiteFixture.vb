@@ -103,7 +103,7 @@ Public Class DisplayPage
         Address = site.Url(query)
         Html = Client.GetStringAsync(Address).Result
         ReadFields(Html)
-        Scripts = Regex.Matches(Html, "<script type=""text/javascript"">(.*?)</script>", RegexOptions.Singleline).Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+        Scripts = Regex.Matches(Html.Substring(Html.IndexOf("<body")), "<script type=""text/javascript"">(.*?)</script>", RegexOptions.Singleline).Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
     End Sub
 
     Private Sub ReadFields(ByVal markup As String)
