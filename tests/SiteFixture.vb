@@ -77,6 +77,7 @@ Public Class SiteFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RunScript("stop")
+        Directory.Delete(RunFolder, True)
     End Sub
 End Class
 
