@@ -89,7 +89,7 @@ Public Class JobTests
         Assert.Equal("25000", page.Fields("hdnnewsduration"))
         Assert.Equal("40000", page.Fields("hdndrleaveduration"))
         Assert.Contains("id=""mediaWindow"" class=""mediaWindow"" style=""height:40%;width:30%;margin-left:1%;float:left;margin-top:-39%;""", page.Html)
-        Assert.Matches("id=""divItemSelection"" class=""divItemSelection"" style=""width:70%;margin-left:31%;float:left;font-size:24px;""", page.Html)
+        Assert.Contains("id=""divItemSelection"" class=""divItemSelection"" style=""width:70%;margin-left:31%;float:left;font-size:24px;""", page.Html)
     End Sub
 
     <Fact>
