@@ -77,7 +77,7 @@ EOF
 nginx -c "$RUN/nginx.conf" -p "$RUN/nginx"
 URL="http://127.0.0.1:$PORT/TVFullScreen.aspx"
 for _ in $(seq 1 120); do
-    curl -s -o /dev/null "$URL" && break
+    curl -sf -o /dev/null "$URL" && break
     sleep 1
 done
 echo "The display is served at $URL?Slno=1&type=OP"
