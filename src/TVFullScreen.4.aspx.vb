@@ -308,7 +308,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                     strSelectedtList = txtslnos.Value
                 End If
 
-                dtref = _TVDisplayBll.LoadTokensinTV(Session("HoCode"), Session("Slno"), strSelectedtList, "")
+                dtref = _TVDisplayBll.LoadTokensinTV(Session("HoCode"), Session("Slno"), strSelectedtList, If(Request("Format") = "2" Or Request("Format") = "3", Request("DoCode"), ""))
                 If Not divData.InnerHtml = "" Then
 
                     dtmessage = _TVDisplayBll.LoadTVMessages(txtmsgslno.Value)

@@ -147,13 +147,23 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub FormatTwoKeepsTheRequestedDoctorsCalls()
+    Public Sub FormatTwoShowsAndAnnouncesOnlyTheRequestedDoctorsCalls()
         Unit(1)
         CallPatient(1, 3, "FIRST DOCTORS", doctor:="D1")
         CallPatient(1, 4, "SECOND DOCTORS", doctor:="D2")
-        Dim html = Open("Slno=1&type=OP&Format=2&DoCode=D2").Html
-        Assert.Contains(">Second Doctors<", html)
-        Assert.DoesNotContain("First Doctors", html)
+        Dim page = Open("Slno=1&type=OP&Format=2&DoCode=D2")
+        Assert.Contains(">Second Doctors<", page.Html)
+        Assert.DoesNotContain("First Doctors", page.Html)
+        CallPatient(1, 5, "ANOTHER FIRST", doctor:="D1")
+        page.Refresh()
+        page.Refresh()
+        Assert.Equal(0, page.ScriptCount("soundDisp();"))
+        CallPatient(1, 13, "ANOTHER SECOND", doctor:="D2")
+        page.Refresh()
+        Assert.Equal(1, page.ScriptCount("tokenvoice('13"))
+        page.Refresh()
+        Assert.Equal(0, page.ScriptCount("soundDisp();"))
+        Assert.DoesNotContain("Another First", page.Html)
     End Sub
 
     <Fact>
