@@ -138,8 +138,7 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                     ElseIf dtvideomedia.Rows(dr)("TSC_DISPLAYIN") = "SD" Then
 
-                        Dim tkn() As DataRow = dtvideomedia.Select("MH_CODE='" & Replace(HoCode, "'", "''") & "' AND TDN_SLNO='" & Replace(Trim(Request("Slno")), "'", "''") & "'")
-                        If tkn.Count > 0 Then
+                        If dtvideomedia.Rows(dr)("MH_CODE").ToString() = HoCode And dtvideomedia.Rows(dr)("TDN_SLNO").ToString() = strSelectedtList Then
                             If dtvideomedia.Rows(dr)("TSC_SCHTYPE") = "P" Then
                                 If (Date.Now >= CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME"))) And (Date.Now <= CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME"))) Then
 
@@ -193,8 +192,7 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                     ElseIf dtvideomedia.Rows(dr)("TSC_DISPLAYIN") = "SC" Then
 
-                        Dim tkn() As DataRow = dtvideomedia.Select("MH_CODE='" & Replace(HoCode, "'", "''") & "'")
-                        If tkn.Count > 0 Then
+                        If dtvideomedia.Rows(dr)("MH_CODE").ToString() = HoCode Then
                             If dtvideomedia.Rows(dr)("TSC_SCHTYPE") = "P" Then
                                 If (Date.Now >= CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME"))) And (Date.Now <= CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME"))) Then
 
@@ -248,6 +246,8 @@ Partial Public Class DisplaySystem_TVFullScreen
                 Next
                 If mediaWindow.InnerHtml = "" Then
                     mediaWindow.Visible = False
+                Else
+                    mediaWindow.Visible = True
                 End If
                 _genFun.RunScript(Me, "$('#videot').css('width','100%');$('#videot').css('height','100%')", True)
                 uplDetail.Update()

@@ -91,7 +91,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                 hdnNewMsg.Value = If(IsDBNull(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")), "", dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE"))
                             Else
                                 If dtstickysch.Rows(i).Item("TSC_DISPLAYIN") = "SD" Then
-                                    If dtstickysch.Select("MH_CODE='" & strloc & "' AND TDN_SLNO='" & strSno & "'").Count > 0 Then
+                                    If dtstickysch.Rows(i).Item("MH_CODE").ToString() = strloc And dtstickysch.Rows(i).Item("TDN_SLNO").ToString() = strSno Then
                                         If dtstickysch.Rows(i).Item("TSC_SCHTYPE") = "P" Then
                                             If Date.Now >= dtstickysch.Rows(i).Item("TSD_STARTTIME") And Date.Now <= dtstickysch.Rows(i).Item("TSD_ENDTIME") Then
                                                 sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
@@ -111,7 +111,7 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                                 Else
                                     If dtstickysch.Rows(i).Item("TSC_DISPLAYIN") = "SC" Then
-                                        If dtstickysch.Select("MH_CODE='" & strloc & "'").Count > 0 Then
+                                        If dtstickysch.Rows(i).Item("MH_CODE").ToString() = strloc Then
                                             If dtstickysch.Rows(i).Item("TSC_SCHTYPE") = "P" Then
                                                 If Date.Now >= dtstickysch.Rows(i).Item("TSD_STARTTIME") And Date.Now <= dtstickysch.Rows(i).Item("TSD_ENDTIME") Then
                                                     sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")

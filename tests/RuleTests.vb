@@ -168,25 +168,27 @@ Public Class RuleTests
 
     <Fact>
     Public Sub MessagesShowForTheirAudienceInTheirWindow()
-        Unit(2, "TDC_IPADDRESS = '10.0.0.8', TDC_SCROLLNEWS = 'Y'")
+        Unit(2, "TDC_IPADDRESS = '10.0.0.8', TDC_SCROLLNEWS = 'Y', TDC_VIDEODISPLAY = 'Y'")
         Schedule("TT", "All period now", "AC", "P", Now)
         Schedule("TT", "All period past", "AC", "P", Past)
         Schedule("TT", "All daily now", "AC", "D", AllDay)
         Schedule("TT", "All daily other hours", "AC", "D", NotThisHour)
         Schedule("TT", "This display", "SD", "P", Now, "H1", 2)
+        Schedule("TT", "Another display", "SD", "P", Now, "H1", 3)
         Schedule("TT", "This centre", "SC", "D", AllDay, "H1")
-        Dim html = NewsHtml(Open("", "10.0.0.8"))
+        Schedule("TT", "Another centre", "SC", "P", Now, "H9")
+        Schedule("VD", "display-two.mp4", "SD", "P", Now, "H1", 2)
+        Schedule("VD", "display-three.mp4", "SD", "P", Now, "H1", 3)
+        Schedule("VD", "centre-nine.mp4", "SC", "P", Now, "H9")
+        Dim page = Open("", "10.0.0.8")
+        Dim html = NewsHtml(page)
         For Each shown In {"All period now", "All daily now", "This display", "This centre"}
             Assert.Contains(shown, html)
         Next
-        Assert.DoesNotContain("All period past", html)
-        Assert.DoesNotContain("All daily other hours", html)
-        Site.Sql("DELETE FROM TV_SCHEDULE")
-        Schedule("TT", "Another display", "SD", "P", Now, "H9", 9)
-        Schedule("TT", "Another centre", "SC", "P", Now, "H9")
-        html = NewsHtml(Open("", "10.0.0.8"))
-        Assert.DoesNotContain("Another display", html)
-        Assert.DoesNotContain("Another centre", html)
+        For Each hidden In {"All period past", "All daily other hours", "Another display", "Another centre"}
+            Assert.DoesNotContain(hidden, html)
+        Next
+        Assert.Contains("<source src='/PatientDocs/TVVideo/display-two.mp4' >", page.Html)
     End Sub
 
     <Fact>
@@ -225,13 +227,14 @@ Public Class RuleTests
     <Fact>
     Public Sub ARefreshPicksUpANewVideo()
         Unit(1, "TDC_VIDEODISPLAY = 'Y', TDC_VIDEOPOS = 'TOP', TDN_VIDEOWIDTHPERC = 50, TDN_VIDEOHEIGHTPERC = 30")
-        Schedule("VD", "first.mp4", "AC", "P", Now)
+        Schedule("VD", "old.mp4", "AC", "P", Past)
         Dim page = Open("Slno=1&type=OP")
+        Assert.DoesNotContain("id=""mediaWindow""", page.Html)
+        Schedule("VD", "new.mp4", "AC", "P", Now)
+        page.Refresh()
+        Assert.Contains("<source src='/PatientDocs/TVVideo/new.mp4' >", page.Html)
         page.Refresh()
         Assert.DoesNotContain("id=""mediaWindow""", page.Html)
-        Schedule("VD", "second.mp4", "AC", "P", Now)
-        page.Refresh()
-        Assert.Contains("<source src='/PatientDocs/TVVideo/second.mp4' >", page.Html)
     End Sub
 
     <Fact>
