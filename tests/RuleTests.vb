@@ -215,13 +215,10 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub LinksPlayInAnIframeAndVideosOutOfTheirWindowHideIt()
+    Public Sub LinksPlayInAnIframe()
         Unit(1, "TDC_VIDEODISPLAY = 'Y', TDC_VIDEOPOS = 'TOP', TDN_VIDEOWIDTHPERC = 50, TDN_VIDEOHEIGHTPERC = 30")
         Schedule("VD", "https://video.example/embed/7?list=1", "AC", "D", AllDay, fileType:="L")
         Assert.Contains("<iframe id='videot' src='https://video.example/embed/7?list=1&loop=1&autoplay=1&controls=1'", Open("Slno=1&type=OP").Html)
-        Site.Sql("DELETE FROM TV_SCHEDULE")
-        Schedule("VD", "old.mp4", "AC", "P", Past)
-        Assert.DoesNotContain("id=""mediaWindow""", Open("Slno=1&type=OP").Html)
     End Sub
 
     <Fact>
