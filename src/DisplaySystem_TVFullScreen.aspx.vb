@@ -81,7 +81,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                     mediaWindow.Style.Add("width", videoWidthPerc + "%")
 
                     divItemSelection.Style.Add("Position", "absolute")
-                    divItemSelection.Style.Add("margin-top", videoWidthPerc + "%")
+                    divItemSelection.Style.Add("margin-top", videoHeightPerc + "%")
                     divItemSelection.Style.Add("width", "99%")
                     Dim height As Integer = 0
 
@@ -114,9 +114,9 @@ Partial Public Class DisplaySystem_TVFullScreen
                     width = 100 - Val(videoWidthPerc)
 
                     divItemSelection.Style.Add("width", Convert.ToString(width) + "%")
-                    ' Because videoWidthPerc is a String added to an Integer, this is numeric
-                    ' addition, so "30" gives a 31% left margin, one point past the video width.
-                    divItemSelection.Style.Add("margin-left", Convert.ToString(videoWidthPerc + 1) + "%")
+                    ' Val makes this numeric addition, so "30" gives a 31% left margin, one point
+                    ' past the video width, and an empty width gives 1%.
+                    divItemSelection.Style.Add("margin-left", Convert.ToString(Val(videoWidthPerc) + 1) + "%")
                     mediaWindow.Style.Add("margin-left", "1%")
                     divItemSelection.Style.Add("float", "left")
                     mediaWindow.Style.Add("float", "left")
@@ -126,7 +126,7 @@ Partial Public Class DisplaySystem_TVFullScreen
 
 
                     mediaWindow.Style.Add("height", videoHeightPerc + "%")
-                    mediaWindow.Style.Add("width", Convert.ToString(videoWidthPerc - 1) + "%")
+                    mediaWindow.Style.Add("width", Convert.ToString(Val(videoWidthPerc) - 1) + "%")
 
                     Dim width As Integer = 0
 

@@ -402,10 +402,10 @@ Partial Class DisplaySystem_TVFullScreen
                                 tbl = tbl + "<div class='divTvNormal' style='height:5px;background-color:white;'></div>"
 
                             ElseIf shwnext = "Y" Then
+                                ' When CS_CODE is null, dtnext stays empty, so the row shows no
+                                ' next patients.
+                                dtnext = New DataTable
                                 If Not IsDBNull(dt.Rows(count)("CS_CODE")) Then
-                                    ' When CS_CODE is null, dtnext is not reloaded. It keeps the
-                                    ' table from the previous row, or the empty table it started
-                                    ' with on row 0.
                                     dtnext = _TVDisplaySystemBLL.LoadNextTokensinTV(CType(Session("HoCode"), String), dt.Rows(count)("DO_CODE"), dt.Rows(count)("CS_CODE"), "")
                                 End If
 

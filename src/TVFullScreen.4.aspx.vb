@@ -69,6 +69,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                 If LoadPath() <> "N" Then
                     video = LoadPath()
                 End If
+                mediaWindow.InnerHtml = ""
                 For dr = 0 To dtvideomedia.Rows.Count - 1
 
                     If Not IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME").ToString()) Then
@@ -99,10 +100,10 @@ Partial Public Class DisplaySystem_TVFullScreen
                                     If file.Contains("?") Then
                                         mediaWindow.InnerHtml = "<iframe id='videot'  src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                     ElseIf file.Contains("iframe") Then
-                                        mediaWindow.InnerHtml = file
+                                        mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(System.Text.RegularExpressions.Regex.Match(file, "src\s*=\s*[""']?([^""'\s>]*)").Groups(1).Value) & "' frameborder='0' allowfullscreen></iframe>"
                                     Else
 
-                                        mediaWindow.InnerHtml = "<iframe id='videot'  src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
+                                        mediaWindow.InnerHtml = "<iframe id='videot'  src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "?loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                     End If
                                 End If
                             End If
@@ -124,11 +125,11 @@ Partial Public Class DisplaySystem_TVFullScreen
                                         mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
 
                                     ElseIf file.Contains("iframe") Then
-                                        mediaWindow.InnerHtml = file
+                                        mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(System.Text.RegularExpressions.Regex.Match(file, "src\s*=\s*[""']?([^""'\s>]*)").Groups(1).Value) & "' frameborder='0' allowfullscreen></iframe>"
 
                                     Else
 
-                                        mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
+                                        mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "?loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                     End If
                                 End If
                             End If
@@ -155,10 +156,10 @@ Partial Public Class DisplaySystem_TVFullScreen
                                         If file.Contains("?") Then
                                             mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                         ElseIf file.Contains("iframe") Then
-                                            mediaWindow.InnerHtml = file
+                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(System.Text.RegularExpressions.Regex.Match(file, "src\s*=\s*[""']?([^""'\s>]*)").Groups(1).Value) & "' frameborder='0' allowfullscreen></iframe>"
                                         Else
 
-                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
+                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "?loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                         End If
                                     End If
                                 End If
@@ -179,10 +180,10 @@ Partial Public Class DisplaySystem_TVFullScreen
                                             mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
 
                                         ElseIf file.Contains("iframe") Then
-                                            mediaWindow.InnerHtml = file
+                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(System.Text.RegularExpressions.Regex.Match(file, "src\s*=\s*[""']?([^""'\s>]*)").Groups(1).Value) & "' frameborder='0' allowfullscreen></iframe>"
                                         Else
 
-                                            mediaWindow.InnerHtml = "<iframe id='videot'  src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
+                                            mediaWindow.InnerHtml = "<iframe id='videot'  src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "?loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                         End If
                                     End If
 
@@ -209,10 +210,10 @@ Partial Public Class DisplaySystem_TVFullScreen
                                         If file.Contains("?") Then
                                             mediaWindow.InnerHtml = "<iframe id='videot'  src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                         ElseIf file.Contains("iframe") Then
-                                            mediaWindow.InnerHtml = file
+                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(System.Text.RegularExpressions.Regex.Match(file, "src\s*=\s*[""']?([^""'\s>]*)").Groups(1).Value) & "' frameborder='0' allowfullscreen></iframe>"
                                         Else
 
-                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
+                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "?loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                         End If
                                     End If
                                 End If
@@ -232,10 +233,10 @@ Partial Public Class DisplaySystem_TVFullScreen
                                         If file.Contains("?") Then
                                             mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                         ElseIf file.Contains("iframe") Then
-                                            mediaWindow.InnerHtml = file
+                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(System.Text.RegularExpressions.Regex.Match(file, "src\s*=\s*[""']?([^""'\s>]*)").Groups(1).Value) & "' frameborder='0' allowfullscreen></iframe>"
                                         Else
 
-                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "&loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
+                                            mediaWindow.InnerHtml = "<iframe id='videot' src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "?loop=1&autoplay=1&controls=1' frameborder='0' allowfullscreen></iframe>"
                                         End If
                                     End If
 

@@ -216,11 +216,10 @@ Partial Class DisplaySystem_TVFullScreen
 
                             If nextenabled = "Y" Then 'normal op display
                                 'Call next Patients loading
+                                dtNextTKdet = New DataTable
                                 If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("CS_CODE")) Then
-                                    ' When CS_CODE is null nothing is reloaded. dtNextTKdet then
-                                    ' keeps the rows loaded for the previous called row, or stays
-                                    ' empty for the first row, and the Next Patients block below
-                                    ' is built from that table.
+                                    ' When CS_CODE is null nothing is loaded. dtNextTKdet then
+                                    ' stays empty, and the Next Patients block below is left out.
                                     dtNextTKdet = bllDipSystem.LoadNextTokensinTV(Session("HoCode"), dtTokendet.Rows(iTotalSlCounter)("DO_CODE"), dtTokendet.Rows(iTotalSlCounter)("CS_CODE"), dtTokendet.Rows(iTotalSlCounter)("PT_NO").ToString())
                                 End If
 

@@ -56,11 +56,11 @@ Partial Public Class DisplaySystem_TVFullScreen
     Dim needSound As Boolean = False
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If (IsNothing(Session("UserCode")) Or IsNothing(Session("HoCode"))) AndAlso Not IsNothing(Request("verificationcode")) AndAlso Len(Trim(Request("verificationcode"))) > 0 Then
+        If (String.IsNullOrEmpty(Session("UserCode")) Or String.IsNullOrEmpty(Session("HoCode"))) AndAlso Not IsNothing(Request("verificationcode")) AndAlso Len(Trim(Request("verificationcode"))) > 0 Then
             Dim strdtls As String = _genFun.GetDecriptData(Trim(Request("verificationcode")), "A")
             Session("UserCode") = Trim(Left(strdtls, 4))
             Session("HoCode") = Trim(Right(strdtls, 2))
-            If IsNothing(Session("UserCode")) OrElse IsNothing(Session("HoCode")) Then
+            If String.IsNullOrEmpty(Session("UserCode")) OrElse String.IsNullOrEmpty(Session("HoCode")) Then
                 _genFun.RunScript(Me, "ShowError('Error','Failed to load from direct url');", True)
                 Exit Sub
             End If

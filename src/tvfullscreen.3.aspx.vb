@@ -76,7 +76,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                 If dtstickysch.Rows(i).Item("TSC_SCHTYPE") = "P" Then
                                     If Date.Now >= dtstickysch.Rows(i).Item("TSD_STARTTIME") And Date.Now <= dtstickysch.Rows(i).Item("TSD_ENDTIME") Then
                                         sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                        sbidfinecolssubdrfine.AppendLine(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE"))
+                                        sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                     End If
                                 Else
                                     stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
@@ -84,7 +84,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                     schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                     If schdrgjd >= stcdate And schdrgjd <= enddate Then
                                         sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                        sbidfinecolssubdrfine.AppendLine(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE"))
+                                        sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                     End If
                                 End If
 
@@ -95,7 +95,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                         If dtstickysch.Rows(i).Item("TSC_SCHTYPE") = "P" Then
                                             If Date.Now >= dtstickysch.Rows(i).Item("TSD_STARTTIME") And Date.Now <= dtstickysch.Rows(i).Item("TSD_ENDTIME") Then
                                                 sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                                sbidfinecolssubdrfine.AppendLine(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE"))
+                                                sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                             End If
                                         Else
                                             stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
@@ -103,7 +103,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                             schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                             If schdrgjd >= stcdate And schdrgjd <= enddate Then
                                                 sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                                sbidfinecolssubdrfine.AppendLine(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE"))
+                                                sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                             End If
                                         End If
                                     End If
@@ -115,7 +115,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                             If dtstickysch.Rows(i).Item("TSC_SCHTYPE") = "P" Then
                                                 If Date.Now >= dtstickysch.Rows(i).Item("TSD_STARTTIME") And Date.Now <= dtstickysch.Rows(i).Item("TSD_ENDTIME") Then
                                                     sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                                    sbidfinecolssubdrfine.AppendLine(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE"))
+                                                    sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                                 End If
                                             Else
                                                 stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
@@ -123,7 +123,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                                 schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                                 If schdrgjd >= stcdate And schdrgjd <= enddate Then
                                                     sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                                    sbidfinecolssubdrfine.AppendLine(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE"))
+                                                    sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                                 End If
                                             End If
                                         End If
@@ -197,8 +197,10 @@ Partial Public Class DisplaySystem_TVFullScreen
                 Dim doctorleave As String = ""
                 Dim tempdepdesc As String = ""
                 For i As Integer = 0 To dtdoctleave.Rows.Count - 1
-                    If dtdoctleave.Rows(i).Item("dpc_desc") <> "" Then
+                    If dtdoctleave.Rows(i).Item("dpc_desc").ToString() <> "" Then
                         tempdepdesc = StrConv(dtdoctleave.Rows(i).Item("dpc_desc"), VbStrConv.ProperCase)
+                    Else
+                        tempdepdesc = ""
                     End If
                     doctorleave += "<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>"
                     doctorleave = doctorleave & System.Web.HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(dtdoctleave.Rows(i).Item("SAC_ALIAS")), "", dtdoctleave.Rows(i).Item("SAC_ALIAS"))))

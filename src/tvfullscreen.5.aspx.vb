@@ -299,6 +299,7 @@ Partial Class DisplaySystem_TVFullScreen
                                 ' Next-token layout: one block per room, with that doctor's
                                 ' upcoming patients loaded per row when CS_CODE is present.
                                 If expToken = "Y" Then
+                                    _dtNextToken = New DataTable
                                     If Not IsDBNull(_dtToken.Rows(index)("CS_CODE")) Then
                                         _dtNextToken = objTVDisplaySystemBLL.LoadNextTokensinTV(Session("HoCode"), _dtToken.Rows(index)("DO_CODE"), _dtToken.Rows(index)("CS_CODE"), "")
                                     End If

@@ -232,9 +232,10 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                     For i = 0 To dtList.Rows.Count - 1
                         If is_next_op = "Y" Then
+                            dtListNext = New DataTable
                             If Not IsDBNull(dtList.Rows(i)("CS_CODE")) Then
                                 ' The next-patient list is loaded per called row and only when
-                                ' that row has a CS_CODE.
+                                ' that row has a CS_CODE; without one the row has none.
                                 dtListNext = _TVDisplaySystemBLL.LoadNextTokensinTV(Session("HoCode"), dtList.Rows(i)("DO_CODE"), dtList.Rows(i)("CS_CODE"), dtList.Rows(i)("PT_NO").ToString())
 
                             End If

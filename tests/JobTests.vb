@@ -157,9 +157,10 @@ Public Class JobTests
     Public Sub Job10_NewsTickerShowsTheMessagesScheduledNow()
         Unit(1, "TDC_SCROLLNEWS = 'Y'")
         Site.Sql("INSERT INTO TV_SCHEDULE (TSC_DISPLAYTYPE, TSC_TEXTMESSAGE, TSC_DISPLAYIN, TSC_SCHTYPE, TSD_STARTTIME, TSD_ENDTIME)" &
-                 " VALUES ('TT', 'Clinic closes at noon', 'AC', 'P', now() - interval '1 day', now() + interval '1 day')")
+                 " VALUES ('TT', 'Clinic closes at noon & opens at two', 'AC', 'P', now() - interval '1 day', now() + interval '1 day')")
         Dim page = Open("Slno=1&type=OP")
-        Assert.Contains("Clinic closes at noon", page.Html)
+        Assert.Contains("Clinic closes at noon &amp; opens at two", page.Html)
+        Assert.DoesNotContain("noon & opens", page.Html)
         Assert.Equal(1, page.ScriptCount("newsTicker();newsTicker1();"))
     End Sub
 
@@ -167,9 +168,11 @@ Public Class JobTests
     Public Sub Job11_DoctorsOnLeaveTodayScrollInTheSecondTicker()
         Unit(1, "TDC_SCROLLNEWS = 'Y', TDN_DOCTORSCROLLDURATION = 30")
         Doctor("D1", "ANNA LEE")
-        Site.Sql("INSERT INTO DOCTOR_LEAVE (DO_CODE, LEAVE_DATE) VALUES ('D1', current_date)")
+        Site.Sql("INSERT INTO DOCTOR (DO_CODE, DOC_NAME, SAC_ALIAS) VALUES ('D2', 'BOB RAY', 'Dr.')")
+        Site.Sql("INSERT INTO DOCTOR_LEAVE (DO_CODE, LEAVE_DATE) VALUES ('D1', current_date), ('D2', current_date)")
         Dim page = Open("Slno=1&type=OP")
         Assert.Contains("Dr.Anna Lee(Cardiology)     is on leave today", page.Html)
+        Assert.Contains("Dr.Bob Ray()     is on leave today", page.Html)
         Assert.Equal(1, page.ScriptCount("$('#divScroller1').newsTicker({ base: {time: 30000 } });"))
     End Sub
 

@@ -38,12 +38,12 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub AVerificationCodeThatDoesNotDecryptLeavesThePageWorking()
+    Public Sub AVerificationCodeThatDoesNotDecryptIsShownAsAnError()
         Unit(1)
         CallPatient(1, 4, "ANN LEE")
         Dim page = Open("Slno=1&type=OP&verificationcode=not-a-code")
-        Assert.Contains(">Ann Lee<", page.Html)
-        Assert.Equal(0, page.ScriptCount("ShowError("))
+        Assert.DoesNotContain("Ann Lee", page.Html)
+        Assert.Equal(1, page.ScriptCount("ShowError('Error','Failed to load from direct url');"))
     End Sub
 
     <Fact>
@@ -54,7 +54,7 @@ Public Class RuleTests
         Assert.Equal("40000", page.Fields("hdnnewsduration"))
         Assert.Equal("12000", page.Fields("hdndrleaveduration"))
         Assert.Contains("id=""mediaWindow"" class=""mediaWindow"" style=""height:30%;width:50%;""", page.Html)
-        Assert.Contains("class=""divItemSelection"" style=""Position:absolute;margin-top:50%;width:99%;height:20%;""", page.Html)
+        Assert.Contains("class=""divItemSelection"" style=""Position:absolute;margin-top:30%;width:99%;height:20%;""", page.Html)
         Site.Sql("UPDATE TV_DISPLAY_UNIT SET TDC_VIDEOPOS = 'BOT'")
         Assert.Contains("class=""divItemSelection"" style=""width:99%;height:20%;""", Open("Slno=1&type=OP").Html)
         Site.Sql("UPDATE TV_DISPLAY_UNIT SET TDC_VIDEOPOS = 'RHT', TDN_FONTSIZEPROPORTION = 30")
@@ -62,6 +62,10 @@ Public Class RuleTests
         page = Open("Slno=1&type=OP")
         Assert.Contains("style=""height:30%;width:49%;margin-left:50%;float:left;margin-top:1%;position:absolute;""", page.Html)
         Assert.Contains("class=""divItemSelection"" style=""width:49%;float:left;font-size:30px;""", page.Html)
+        Site.Sql("UPDATE TV_DISPLAY_UNIT SET TDN_VIDEOWIDTHPERC = NULL")
+        Assert.Contains("class=""divItemSelection"" style=""width:99%;float:left;font-size:30px;""", Open("Slno=1&type=OP").Html)
+        Site.Sql("UPDATE TV_DISPLAY_UNIT SET TDC_VIDEOPOS = 'LFT'")
+        Assert.Contains("class=""divItemSelection"" style=""width:100%;margin-left:1%;float:left;font-size:30px;""", Open("Slno=1&type=OP").Html)
     End Sub
 
     <Fact>
@@ -88,6 +92,8 @@ Public Class RuleTests
     <Fact>
     Public Sub NextTokenViewListsTheDoctorsWaitingPatientsInTokenOrder()
         Unit(1, "TDC_OPNEXTTOKENVIEW = 'Y'")
+        CallPatient(1, 7, "NO SESSION", doctor:="D2", room:="ROOM 2")
+        Site.Sql("UPDATE TV_PATIENT_CALL SET CS_CODE = NULL")
         CallPatient(1, 3, "CALLED NOW")
         Site.Sql("INSERT INTO OP_VISIT (MH_CODE, DO_CODE, CS_CODE, VSN_TOKEN, PT_NO, PCC_PATIENTNAME) VALUES" &
                  " ('H1', 'D1', 'C1', 9, 'P9', 'NINE'), ('H1', 'D1', 'C1', 5, 'P5', 'FIVE'), ('H1', 'D1', 'C1', 3, 'P3', 'CALLED NOW')," &
@@ -96,6 +102,9 @@ Public Class RuleTests
         Dim html = Open("Slno=1&type=OP").Html
         Assert.Contains(">Next Patients</div>", html)
         Assert.Equal({"5", "9"}, Regex.Matches(html, "class='npnumber'>(\d+)<").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
+        For Each layout In {"1", "2", "3"}
+            Assert.Equal(1, Regex.Matches(Open("Slno=1&type=OP&Format=" & layout).Html, ">Next Patients<").Count)
+        Next
     End Sub
 
     <Fact>
@@ -219,6 +228,10 @@ Public Class RuleTests
         Unit(1, "TDC_VIDEODISPLAY = 'Y', TDC_VIDEOPOS = 'TOP', TDN_VIDEOWIDTHPERC = 50, TDN_VIDEOHEIGHTPERC = 30")
         Schedule("VD", "https://video.example/embed/7?list=1", "AC", "D", AllDay, fileType:="L")
         Assert.Contains("<iframe id='videot' src='https://video.example/embed/7?list=1&loop=1&autoplay=1&controls=1'", Open("Slno=1&type=OP").Html)
+        Site.Sql("UPDATE TV_SCHEDULE SET TSC_FILENAME = 'https://video.example/embed/7'")
+        Assert.Contains("<iframe id='videot' src='https://video.example/embed/7?loop=1&autoplay=1&controls=1'", Open("Slno=1&type=OP").Html)
+        Site.Sql("UPDATE TV_SCHEDULE SET TSC_FILENAME = '<iframe width=""560"" src=""https://video.example/embed/8""></iframe>'")
+        Assert.Contains("<iframe id='videot' src='https://video.example/embed/8'", Open("Slno=1&type=OP").Html)
     End Sub
 
     <Fact>
@@ -232,6 +245,10 @@ Public Class RuleTests
         Assert.Contains("<source src='/PatientDocs/TVVideo/new.mp4' >", page.Html)
         page.Refresh()
         Assert.DoesNotContain("id=""mediaWindow""", page.Html)
+        Site.Sql("UPDATE TV_SCHEDULE SET TSD_ENDTIME = now() - interval '1 minute' WHERE TSC_FILENAME = 'new.mp4'")
+        Schedule("VD", "later.mp4", "AC", "P", Past)
+        page.Refresh()
+        Assert.DoesNotContain("<source src='/PatientDocs/TVVideo/new.mp4' >", page.Html)
     End Sub
 
     <Fact>
