@@ -147,7 +147,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                     mediaWindow.Style.Add("height", videoHeightPerc + "%")
                     mediaWindow.Style.Add("width", videoWidthPerc + "%")
                     divItemSelection.Style.Add("Position", "absolute")
-                    divItemSelection.Style.Add("margin-top", videoWidthPerc + "%")
+                    divItemSelection.Style.Add("margin-top", videoHeightPerc + "%")
                     divItemSelection.Style.Add("width", "99%")
                     Dim height As Integer = 0
 

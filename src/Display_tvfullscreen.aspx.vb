@@ -262,7 +262,7 @@ Partial Class DisplaySystem_TVFullScreen
                         For count = 0 To dt.Rows.Count - 1
 
                             If shwDr = "Y" Then
-                                If Not IsDBNull(dt.Rows(count)("PCN_SLNO").ToString()) Then
+                                If Not IsDBNull(dt.Rows(count)("PCN_SLNO")) Then
                                     ' In the doctor layout, serials and the call time are recorded
                                     ' only for the row whose token matches sToken. With no sToken
                                     ' passed, needSound stays False for this layout.
@@ -294,12 +294,12 @@ Partial Class DisplaySystem_TVFullScreen
                                             Me.hdnCallTime.Value = dt.Rows(count)("CallTime").ToString()
 
                                             ' In this branch Session("SlnoToken") is appended to
-                                            ' on every refresh, e.g. "12" and then "12,12". The
-                                            ' other two layouts replace it instead.
+                                            ' with each called row's serial, e.g. "12" and then
+                                            ' "12,15". The other two layouts replace it instead.
                                             If Session("SlnoToken") <> "" Then
                                                 Session("SlnoToken") = Session("SlnoToken") & ","
                                             End If
-                                            Session("SlnoToken") = Session("SlnoToken") & nextslnos.ToString()
+                                            Session("SlnoToken") = Session("SlnoToken") & dt.Rows(count)("PCN_SLNO").ToString()
                                         End If
                                     End If
 
@@ -409,7 +409,7 @@ Partial Class DisplaySystem_TVFullScreen
                                     dtnext = _TVDisplaySystemBLL.LoadNextTokensinTV(CType(Session("HoCode"), String), dt.Rows(count)("DO_CODE"), dt.Rows(count)("CS_CODE"), "")
                                 End If
 
-                                If Not IsDBNull(dt.Rows(count)("PCN_SLNO").ToString()) Then
+                                If Not IsDBNull(dt.Rows(count)("PCN_SLNO")) Then
                                     If PCN_SLNO.Value = dt.Rows(count)("PCN_SLNO").ToString() Then
                                         needSound = False
                                     Else
@@ -499,7 +499,7 @@ Partial Class DisplaySystem_TVFullScreen
                                             tbl = tbl + "<div style='float:right;' class='np2'>"
                                         End If
 
-                                        If Not IsDBNull(dt.Rows(count)("VSN_TOKEN")) Then
+                                        If Not IsDBNull(dr("VSN_TOKEN")) Then
                                             tbl = tbl + "<div id='divTKview' style='' class='npnumber'>"
                                             tbl = tbl + dr("VSN_TOKEN").ToString()
                                             tbl = tbl + "</div>"
@@ -524,7 +524,7 @@ Partial Class DisplaySystem_TVFullScreen
 
 
                             Else
-                                If Not IsDBNull(dt.Rows(count)("PCN_SLNO").ToString()) Then
+                                If Not IsDBNull(dt.Rows(count)("PCN_SLNO")) Then
                                     If PCN_SLNO.Value = dt.Rows(count)("PCN_SLNO").ToString() Then
                                         needSound = False
                                     Else

@@ -72,7 +72,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                 mediaWindow.InnerHtml = ""
                 For dr = 0 To dtvideomedia.Rows.Count - 1
 
-                    If Not IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME").ToString()) Then
+                    If Not IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")) Then
                         If Not Trim(vid) = "" Then
                             vid = vid & "," & dtvideomedia.Rows(dr)("TSC_FILENAME").ToString()
                         Else
@@ -111,7 +111,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                             StartTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                             EndTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                             currdatetime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
-                            If (currdatetime >= StartTime) And (currdatetime <= EndTime) Then
+                            If (StartTime <= EndTime And currdatetime >= StartTime And currdatetime <= EndTime) Or (StartTime > EndTime And (currdatetime >= StartTime Or currdatetime <= EndTime)) Then
 
 
                                 If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
@@ -167,7 +167,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                 StartTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                                 EndTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                                 currdatetime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
-                                If (currdatetime >= StartTime) And (currdatetime <= EndTime) Then
+                                If (StartTime <= EndTime And currdatetime >= StartTime And currdatetime <= EndTime) Or (StartTime > EndTime And (currdatetime >= StartTime Or currdatetime <= EndTime)) Then
 
 
                                     If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
@@ -221,7 +221,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                 StartTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                                 EndTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                                 currdatetime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
-                                If (currdatetime >= StartTime) And (currdatetime <= EndTime) Then
+                                If (StartTime <= EndTime And currdatetime >= StartTime And currdatetime <= EndTime) Or (StartTime > EndTime And (currdatetime >= StartTime Or currdatetime <= EndTime)) Then
 
                                     If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
                                         Dim file As String = video & IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))

@@ -223,7 +223,7 @@ Partial Class DisplaySystem_TVFullScreen
                                     dtNextTKdet = bllDipSystem.LoadNextTokensinTV(Session("HoCode"), dtTokendet.Rows(iTotalSlCounter)("DO_CODE"), dtTokendet.Rows(iTotalSlCounter)("CS_CODE"), dtTokendet.Rows(iTotalSlCounter)("PT_NO").ToString())
                                 End If
 
-                                If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("PCN_SLNO").ToString()) Then
+                                If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("PCN_SLNO")) Then
                                     ' PCN_SLNO is a hidden field that carries the last called
                                     ' serial across refreshes, so the sound is requested only when
                                     ' the serial changes. needSound is rewritten for every row, so
@@ -365,11 +365,11 @@ Partial Class DisplaySystem_TVFullScreen
                                         End If
                                         If iShowVisitTypeDetails = 1 Then
                                             dtnew = bllDipSystem.LoadBkslno(dr("PT_NO").ToString(), dtTokendet.Rows(iTotalSlCounter)("do_code").ToString(), dtFromday)
-                                            ' The DBNull test here is on the called row's
-                                            ' VSN_TOKEN, while the token shown comes from dr. The
-                                            ' PID and name flags below are also taken from the
-                                            ' called row, not from the next-patient row.
-                                            If dtnew.Rows.Count > 0 AndAlso dtnew.Rows(0)("BK_SLNO") > 0 And Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("VSN_TOKEN")) Then
+                                            ' The DBNull test here is on the next patient's
+                                            ' VSN_TOKEN, the token shown. The PID and name flags
+                                            ' below are taken from the called row, not from the
+                                            ' next-patient row.
+                                            If dtnew.Rows.Count > 0 AndAlso dtnew.Rows(0)("BK_SLNO") > 0 And Not IsDBNull(dr("VSN_TOKEN")) Then
                                                 sdispdate = sdispdate & "<div id='divTKview' style='' class='npnumber'>"
                                                 sdispdate = sdispdate & "A" & HttpUtility.HtmlEncode(dr("VSN_TOKEN").ToString())
                                                 sdispdate = sdispdate & "</div>"
@@ -385,7 +385,7 @@ Partial Class DisplaySystem_TVFullScreen
 
                                             End If
                                         Else
-                                            If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("VSN_TOKEN")) Then
+                                            If Not IsDBNull(dr("VSN_TOKEN")) Then
                                                 sdispdate = sdispdate & "<div id='divTKview' style='' class='npnumber'>"
                                                 sdispdate = sdispdate & HttpUtility.HtmlEncode(dr("VSN_TOKEN").ToString())
                                                 sdispdate = sdispdate & "</div>"
@@ -422,7 +422,7 @@ Partial Class DisplaySystem_TVFullScreen
                                 ' Same sound and serial-list bookkeeping as the grid layout, so
                                 ' both layouts leave txtslnos and Session("SlnoToken") in the same
                                 ' shape.
-                                If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("PCN_SLNO").ToString()) Then
+                                If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("PCN_SLNO")) Then
                                     If PCN_SLNO.Value = dtTokendet.Rows(iTotalSlCounter)("PCN_SLNO").ToString() Then 'Disable sound if single patient display in tv & have same pcn_slno .
 
                                         needSound = False

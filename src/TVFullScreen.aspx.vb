@@ -123,7 +123,7 @@ Partial Public Class DisplaySystem_TVFullScreen
             _genFun.RunScript(Me, "setpageheight();", True)
 
         Catch ex As Exception
-            _genFun.RunScript(Me, "ShowError('Error','" & ex.Message & "');", False)
+            _genFun.RunScript(Me, "ShowError('Error','" & HttpUtility.JavaScriptStringEncode(ex.Message) & "');", False)
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub

@@ -64,7 +64,7 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                         For i As Integer = 0 To dtstickysch.Rows.Count - 1
 
-                            If IsDBNull(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE").ToString) = False Then
+                            If IsDBNull(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")) = False Then
                                 If Trim(txtscid) <> "" Then
                                     txtscid = txtscid + "," + dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE").ToString()
                                 Else
@@ -82,7 +82,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                     stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                     enddate = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                     schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                    If schdrgjd >= stcdate And schdrgjd <= enddate Then
+                                    If (stcdate <= enddate And schdrgjd >= stcdate And schdrgjd <= enddate) Or (stcdate > enddate And (schdrgjd >= stcdate Or schdrgjd <= enddate)) Then
                                         sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
                                         sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                     End If
@@ -101,7 +101,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                             stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                             enddate = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                             schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                            If schdrgjd >= stcdate And schdrgjd <= enddate Then
+                                            If (stcdate <= enddate And schdrgjd >= stcdate And schdrgjd <= enddate) Or (stcdate > enddate And (schdrgjd >= stcdate Or schdrgjd <= enddate)) Then
                                                 sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
                                                 sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                             End If
@@ -121,7 +121,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                                 stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                                 enddate = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                                                 schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                                If schdrgjd >= stcdate And schdrgjd <= enddate Then
+                                                If (stcdate <= enddate And schdrgjd >= stcdate And schdrgjd <= enddate) Or (stcdate > enddate And (schdrgjd >= stcdate Or schdrgjd <= enddate)) Then
                                                     sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
                                                     sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                                 End If

@@ -114,10 +114,10 @@ Partial Class DisplaySystem_TVFullScreen
                                 needSound = True
                                 prvPtid.Value = _dtToken.Rows(0)("PT_NO")
                             End If
-                            ' needSound is decided by whether hdnPtno already contains this
-                            ' patient number. IndexOf is a substring test, so "12" counts as
-                            ' present in "112,305".
-                            If (hdnPtno.Value.IndexOf(_dtToken.Rows(0)("PT_NO")) >= 0) Then
+                            ' needSound is decided by whether the comma list hdnPtno already
+                            ' holds this patient number as a whole entry, so "12" is not found
+                            ' in "112,305".
+                            If (("," & hdnPtno.Value & ",").IndexOf("," & _dtToken.Rows(0)("PT_NO") & ",") >= 0) Then
                                 needSound = False
                             Else
                                 needSound = True
@@ -196,7 +196,7 @@ Partial Class DisplaySystem_TVFullScreen
                                 ' needSound, and the rows' serials are collected comma-separated
                                 ' in txt, for example "101,102", for txtslnos and
                                 ' Session("SlnoToken").
-                                If Not IsDBNull(_dtToken.Rows(index)("PCN_SLNO").ToString) Then
+                                If Not IsDBNull(_dtToken.Rows(index)("PCN_SLNO")) Then
                                     If PCN_SLNO.Value = _dtToken.Rows(index)("PCN_SLNO").ToString Then
                                         needSound = False
                                     Else
@@ -303,7 +303,7 @@ Partial Class DisplaySystem_TVFullScreen
                                     If Not IsDBNull(_dtToken.Rows(index)("CS_CODE")) Then
                                         _dtNextToken = objTVDisplaySystemBLL.LoadNextTokensinTV(Session("HoCode"), _dtToken.Rows(index)("DO_CODE"), _dtToken.Rows(index)("CS_CODE"), "")
                                     End If
-                                    If Not IsDBNull(_dtToken.Rows(index)("PCN_SLNO").ToString) Then
+                                    If Not IsDBNull(_dtToken.Rows(index)("PCN_SLNO")) Then
                                         If PCN_SLNO.Value = _dtToken.Rows(index)("PCN_SLNO").ToString Then
                                             needSound = False
                                         Else
@@ -317,10 +317,10 @@ Partial Class DisplaySystem_TVFullScreen
                                         End If
                                         txtslnos.Value = txt.ToString
                                         ' hdnPcnSlno accumulates serials across refreshes, so a
-                                        ' serial already listed there is not announced again. The
-                                        ' list grows by one entry for each rendered row on every
-                                        ' refresh.
-                                        If hdnPcnSlno.Value.IndexOf(_dtToken.Rows(index)("PCN_SLNO").ToString) >= 0 Then
+                                        ' serial already listed there as a whole entry is not
+                                        ' announced again. The list grows by one entry for each
+                                        ' rendered row on every refresh.
+                                        If ("," & hdnPcnSlno.Value & ",").IndexOf("," & _dtToken.Rows(index)("PCN_SLNO").ToString & ",") >= 0 Then
                                             needSound = False
                                         Else
                                             needSound = True
@@ -388,11 +388,11 @@ Partial Class DisplaySystem_TVFullScreen
                                             Else
                                                 sMsg = sMsg & "<div style='float:right;' class='np2'>"
                                             End If
-                                            ' The visibility check and the blink class use the
-                                            ' called row's token and doctor, so upcoming patients
-                                            ' pulse together with the current call. Only the
-                                            ' displayed text comes from ndr.
-                                            If Not IsDBNull(_dtToken.Rows(index)("VSN_TOKEN")) Then
+                                            ' The blink class uses the called row's token and
+                                            ' doctor, so upcoming patients pulse together with the
+                                            ' current call. The visibility check and the displayed
+                                            ' text come from ndr.
+                                            If Not IsDBNull(ndr("VSN_TOKEN")) Then
                                                 sMsg = sMsg & "<div id='divTKview' style='' class='npnumber pulsetv pulsetv" & HtmlText(_dtToken.Rows(index)("VSN_TOKEN")) & HtmlText(_dtToken.Rows(index)("DO_CODE")) & "'>"
                                                 sMsg = sMsg & HtmlText(ndr("VSN_TOKEN"))
                                                 sMsg = sMsg & "</div>"
@@ -412,7 +412,7 @@ Partial Class DisplaySystem_TVFullScreen
                                     ' Plain layout: the same serial tracking as the doctor view,
                                     ' without the hdnPcnSlno history, so needSound here depends
                                     ' only on PCN_SLNO changing.
-                                    If Not IsDBNull(_dtToken.Rows(index)("PCN_SLNO").ToString) Then
+                                    If Not IsDBNull(_dtToken.Rows(index)("PCN_SLNO")) Then
                                         If PCN_SLNO.Value = _dtToken.Rows(index)("PCN_SLNO").ToString Then
                                             needSound = False
                                         Else
@@ -557,7 +557,7 @@ Partial Class DisplaySystem_TVFullScreen
         Catch ex As Exception
             ' Errors are shown on the display and also written to the log file, with the method
             ' name and the requested URL.
-            _genFun.RunScript(Me, "ShowError('Error','" & ex.Message & "');", False)
+            _genFun.RunScript(Me, "ShowError('Error','" & HttpUtility.JavaScriptStringEncode(ex.Message) & "');", False)
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " " & "Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub

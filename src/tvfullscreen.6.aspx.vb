@@ -239,7 +239,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                 dtListNext = _TVDisplaySystemBLL.LoadNextTokensinTV(Session("HoCode"), dtList.Rows(i)("DO_CODE"), dtList.Rows(i)("CS_CODE"), dtList.Rows(i)("PT_NO").ToString())
 
                             End If
-                            If Not IsDBNull(dtList.Rows(i)("PCN_SLNO").ToString()) Then
+                            If Not IsDBNull(dtList.Rows(i)("PCN_SLNO")) Then
 
                                 ' Every row overwrites both needSound and PCN_SLNO, so after the
                                 ' loop they reflect only the last row compared. PCN_SLNO ends up
@@ -373,7 +373,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                     ' PT_NO with the called row's do_code.
                                     If showvisit = 1 Then
                                         dtBkSlno = _TVDisplaySystemBLL.LoadBkslno(drRow("PT_NO").ToString(), dtList.Rows(i)("do_code").ToString(), fromDateNow)
-                                        If (dtBkSlno.Rows.Count > 0 AndAlso dtBkSlno.Rows(0)("BK_SLNO") > 0) And Not IsDBNull(dtList.Rows(i)("VSN_TOKEN")) Then
+                                        If (dtBkSlno.Rows.Count > 0 AndAlso dtBkSlno.Rows(0)("BK_SLNO") > 0) And Not IsDBNull(drRow("VSN_TOKEN")) Then
                                             sTable = sTable & "<div id='divTKview' style='' class='npnumber'>"
                                             sTable = sTable & "A" & Server.HtmlEncode(drRow("VSN_TOKEN").ToString())
                                             sTable = sTable & "</div>"
@@ -387,7 +387,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                             VText.Value = "Token No. " & drRow("VSN_TOKEN").ToString()
                                         End If
                                     Else
-                                        If Not IsDBNull(dtList.Rows(i)("VSN_TOKEN")) Then
+                                        If Not IsDBNull(drRow("VSN_TOKEN")) Then
                                             sTable = sTable & "<div id='divTKview' style='' class='npnumber'>"
                                             sTable = sTable & Server.HtmlEncode(drRow("VSN_TOKEN").ToString())
                                             sTable = sTable & "</div>"
@@ -425,7 +425,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                             End If
                             sTable = sTable & "</div>"
                         Else
-                            If Not IsDBNull(dtList.Rows(i)("PCN_SLNO").ToString()) Then
+                            If Not IsDBNull(dtList.Rows(i)("PCN_SLNO")) Then
 
                                 If PCN_SLNO.Value = dtList.Rows(i)("PCN_SLNO").ToString() Then
                                     needSound = False
@@ -595,7 +595,7 @@ Partial Public Class DisplaySystem_TVFullScreen
         Catch ex As Exception
             ' Errors go to the screen through ShowError and to the log. They are not rethrown, so
             ' the page still renders.
-            _genFun.RunScript(Me, "ShowError('Error','" & ex.Message & "');", False)
+            _genFun.RunScript(Me, "ShowError('Error','" & System.Web.HttpUtility.JavaScriptStringEncode(ex.Message) & "');", False)
             _genFun.AddToLogFile("fill grid : " & ex.Message, Nothing, "", "")
 
 
