@@ -9,15 +9,9 @@ Imports System.Globalization
 Imports System.Math
 
 Partial Public Class DisplaySystem_TVFullScreen
-    Inherits [System].Web.UI.Page
+    Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 
-
-#Region "Variable Declaration"
-#End Region
-
-#Region "Controls"
-#End Region
 
 #Region "User defined functions"
 
@@ -26,19 +20,16 @@ Partial Public Class DisplaySystem_TVFullScreen
     ''' </summary>
     Private Sub fillMessages()
         Try
-            Dim _TVDisplayBll As New TVDisplaySystemBLL()
             Dim dtstickysch As New DataTable
             Dim dtmesg As DataTable
             Dim strloc As String = Session("HoCode")
-            Dim strFromDate As Date = Nothing
-            Dim strToDate As Date = Nothing
-            Dim stcdate As Date = Nothing
-            Dim enddate As Date = Nothing
-            Dim schdrgjd As Date = Nothing
+            Dim StartTime As Date = Nothing
+            Dim EndTime As Date = Nothing
+            Dim CurrentTime As Date = Nothing
             Dim strFromTime As String = ""
             Dim strToTime As String = ""
-            Dim sbidfinecolssubdrfine As New StringBuilder
-            Dim txtscid As String = ""
+            Dim sbMessages As New StringBuilder
+            Dim shownMessages As String = ""
             Dim strSno As String = ""
             strSno = Session("Slno")
             fillsession()
@@ -59,32 +50,31 @@ Partial Public Class DisplaySystem_TVFullScreen
                     End If
 
                     If dtstickysch.Rows.Count > 0 Then
-                        sbidfinecolssubdrfine = New StringBuilder()
-                        sbidfinecolssubdrfine.Clear()
+                        sbMessages = New StringBuilder()
 
                         For i As Integer = 0 To dtstickysch.Rows.Count - 1
 
                             If IsDBNull(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")) = False Then
-                                If Trim(txtscid) <> "" Then
-                                    txtscid = txtscid + "," + dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE").ToString()
+                                If Trim(shownMessages) <> "" Then
+                                    shownMessages = shownMessages + "," + dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE").ToString()
                                 Else
-                                    txtscid += dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE").ToString()
+                                    shownMessages += dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE").ToString()
                                 End If
-                                txtmsgslno.Value = txtscid.ToString()
+                                txtmsgslno.Value = shownMessages
                             End If
                             If dtstickysch.Rows(i).Item("TSC_DISPLAYIN") = "AC" Then
                                 If dtstickysch.Rows(i).Item("TSC_SCHTYPE") = "P" Then
                                     If Date.Now >= dtstickysch.Rows(i).Item("TSD_STARTTIME") And Date.Now <= dtstickysch.Rows(i).Item("TSD_ENDTIME") Then
-                                        sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                        sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
+                                        sbMessages.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
+                                        sbMessages.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                     End If
                                 Else
-                                    stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                    enddate = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                    schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                    If (stcdate <= enddate And schdrgjd >= stcdate And schdrgjd <= enddate) Or (stcdate > enddate And (schdrgjd >= stcdate Or schdrgjd <= enddate)) Then
-                                        sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                        sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
+                                    StartTime = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                    EndTime = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                    CurrentTime = System.DateTime.Now.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                    If (StartTime <= EndTime And CurrentTime >= StartTime And CurrentTime <= EndTime) Or (StartTime > EndTime And (CurrentTime >= StartTime Or CurrentTime <= EndTime)) Then
+                                        sbMessages.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
+                                        sbMessages.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                     End If
                                 End If
 
@@ -94,16 +84,16 @@ Partial Public Class DisplaySystem_TVFullScreen
                                     If dtstickysch.Rows(i).Item("MH_CODE").ToString() = strloc And dtstickysch.Rows(i).Item("TDN_SLNO").ToString() = strSno Then
                                         If dtstickysch.Rows(i).Item("TSC_SCHTYPE") = "P" Then
                                             If Date.Now >= dtstickysch.Rows(i).Item("TSD_STARTTIME") And Date.Now <= dtstickysch.Rows(i).Item("TSD_ENDTIME") Then
-                                                sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                                sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
+                                                sbMessages.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
+                                                sbMessages.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                             End If
                                         Else
-                                            stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                            enddate = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                            schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                            If (stcdate <= enddate And schdrgjd >= stcdate And schdrgjd <= enddate) Or (stcdate > enddate And (schdrgjd >= stcdate Or schdrgjd <= enddate)) Then
-                                                sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                                sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
+                                            StartTime = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                            EndTime = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                            CurrentTime = System.DateTime.Now.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                            If (StartTime <= EndTime And CurrentTime >= StartTime And CurrentTime <= EndTime) Or (StartTime > EndTime And (CurrentTime >= StartTime Or CurrentTime <= EndTime)) Then
+                                                sbMessages.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
+                                                sbMessages.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                             End If
                                         End If
                                     End If
@@ -114,16 +104,16 @@ Partial Public Class DisplaySystem_TVFullScreen
                                         If dtstickysch.Rows(i).Item("MH_CODE").ToString() = strloc Then
                                             If dtstickysch.Rows(i).Item("TSC_SCHTYPE") = "P" Then
                                                 If Date.Now >= dtstickysch.Rows(i).Item("TSD_STARTTIME") And Date.Now <= dtstickysch.Rows(i).Item("TSD_ENDTIME") Then
-                                                    sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                                    sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
+                                                    sbMessages.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
+                                                    sbMessages.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                                 End If
                                             Else
-                                                stcdate = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                                enddate = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                                schdrgjd = (System.DateTime.Now).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
-                                                If (stcdate <= enddate And schdrgjd >= stcdate And schdrgjd <= enddate) Or (stcdate > enddate And (schdrgjd >= stcdate Or schdrgjd <= enddate)) Then
-                                                    sbidfinecolssubdrfine.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
-                                                    sbidfinecolssubdrfine.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
+                                                StartTime = CDate(dtstickysch.Rows(i).Item("TSD_STARTTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                                EndTime = CDate(dtstickysch.Rows(i).Item("TSD_ENDTIME")).ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                                CurrentTime = System.DateTime.Now.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+                                                If (StartTime <= EndTime And CurrentTime >= StartTime And CurrentTime <= EndTime) Or (StartTime > EndTime And (CurrentTime >= StartTime Or CurrentTime <= EndTime)) Then
+                                                    sbMessages.AppendLine("<img src='img/ILoad.gif' style='width:30px;height:29px;' class='scrollbulletin'/>")
+                                                    sbMessages.AppendLine(System.Web.HttpUtility.HtmlEncode(dtstickysch.Rows(i).Item("TSC_TEXTMESSAGE")))
                                                 End If
                                             End If
                                         End If
@@ -136,27 +126,26 @@ Partial Public Class DisplaySystem_TVFullScreen
                         Next
                     End If
                 End If
-                If sbidfinecolssubdrfine.ToString() <> "" Then
+                If sbMessages.ToString() <> "" Then
 
-                    Dim tot_len As Integer = 0
                     Dim len_width As Integer = 0
-                    len_width = Len(sbidfinecolssubdrfine.ToString())
-                    If Len(StrConv(sbidfinecolssubdrfine.ToString(), VbStrConv.ProperCase)) < 1000 Then
+                    len_width = Len(sbMessages.ToString())
+                    If Len(StrConv(sbMessages.ToString(), VbStrConv.ProperCase)) < 1000 Then
                         For j As Integer = len_width To 1000
-                            sbidfinecolssubdrfine.AppendLine(sbidfinecolssubdrfine.ToString())
-                            j = Len(sbidfinecolssubdrfine.ToString())
+                            sbMessages.AppendLine(sbMessages.ToString())
+                            j = Len(sbMessages.ToString())
                         Next
 
                     End If
                     divData.InnerHtml = Nothing
                     divData.InnerHtml = ""
-                    divData.InnerHtml = sbidfinecolssubdrfine.ToString
+                    divData.InnerHtml = sbMessages.ToString
                     divScroller.Visible = True
                     divScroller.Attributes("class") &= " hid"
                     If hdnOldMsg.Value <> hdnNewMsg.Value Then
                         Me.uplDetail.Update()
                         divScroller.Visible = True
-                        divData.InnerHtml = sbidfinecolssubdrfine.ToString
+                        divData.InnerHtml = sbMessages.ToString
                         _genFun.RunScript(Me, "newsTicker();newsTicker1();", False)
                         hdnOldMsg.Value = hdnNewMsg.Value
                     End If
@@ -176,9 +165,9 @@ Partial Public Class DisplaySystem_TVFullScreen
     End Sub
     Private Sub filldoctorLeave()
         Dim dtdoctleave As New DataTable()
-        Dim strFromDate As Date = Nothing
+        Dim leaveDate As Date = Nothing
         Dim sbdoctorleave As New StringBuilder
-        Dim [cdate] As String = System.DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)
+        Dim strToday As String = System.DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)
         If hdnscrollnews.Value = "N" Then
             divData.InnerHtml = ""
             divData1.InnerHtml = ""
@@ -187,10 +176,10 @@ Partial Public Class DisplaySystem_TVFullScreen
             divScroller1.Attributes.Remove("hid")
             divScroller.Attributes.Remove("hid")
         Else
-            If _genFun.ConvertToDate([cdate], strFromDate, "dd/MM/yyyy") = False Then
+            If _genFun.ConvertToDate(strToday, leaveDate, "dd/MM/yyyy") = False Then
                 Throw New Exception("Invalid From Date")
             End If
-            dtdoctleave = _TVDisplayBll.LoadDrLeave(strFromDate)
+            dtdoctleave = _TVDisplayBll.LoadDrLeave(leaveDate)
             If dtdoctleave.Rows.Count > 0 Then
                 divScroller1.Visible = True
                 _genFun.RunScript(Me, "$('#divScroller').removeClass('divScrollerbottom').addClass('divScrollertop');", True)
@@ -213,7 +202,6 @@ Partial Public Class DisplaySystem_TVFullScreen
                 sbdoctorleave.AppendLine(doctorleave.ToString())
 
                 If sbdoctorleave.ToString() <> "" Then
-                    Dim tot_len As Integer = 0
                     Dim len_width As Integer = 0
                     len_width = Len(sbdoctorleave.ToString())
                     If Len(StrConv(sbdoctorleave.ToString(), VbStrConv.ProperCase)) < 1000 Then
