@@ -18,38 +18,31 @@ Partial Public Class DisplaySystem_TVFullScreen
     Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 
-    ' Gen Function 
 
     Private Sub fillVideo()
         Dim dr As Integer = 0
         Dim StartTime As Date
         Dim EndTime As Date
         Dim dtvideomedia As DataTable
-        Dim mystr As StringBuilder
-        Dim _TVDisplayBll As TVDisplaySystemBLL
         Dim video As String
         Dim CurrentTime As Date
-        Dim currdatetime As Date
         Dim Dname, Dcode As String
         Dim OpenTime As Date
         Dim lastdate As Date
         Dim HoCode As String
         Try
-            _TVDisplayBll = New TVDisplaySystemBLL
             dtvideomedia = New DataTable
             HoCode = Session("HoCode")
             OpenTime = Nothing
             lastdate = Nothing
             StartTime = Nothing
             EndTime = Nothing
-            currdatetime = Nothing
+            CurrentTime = Nothing
             Dname = ""
             Dcode = ""
-            mystr = New StringBuilder
             Dim vid As String
             vid = ""
-            CurrentTime = Nothing
-            Dim strSelectedtList As String = Session("Slno")
+            Dim slno As String = Session("Slno")
 
             fillsession()
             Dim strSql As String = ""
@@ -60,12 +53,9 @@ Partial Public Class DisplaySystem_TVFullScreen
             If hdnvideodispyn.Value = "N" Then
                 Exit Sub
             End If
-            dtvideomedia = _TVDisplayBll.LoadTVMessagesVideo("", strSelectedtList)
+            dtvideomedia = _TVDisplayBll.LoadTVMessagesVideo("", slno)
             If dtvideomedia.Rows.Count > 0 Then
 
-                Dim playstrt As Object = If(Not IsDBNull(dtvideomedia.Rows(dr)("TDC_VIDEOPOS")), dtvideomedia.Rows(dr)("TDC_VIDEOPOS"), "")
-                mystr = New StringBuilder
-                mystr.Clear()
                 If LoadPath() <> "N" Then
                     video = LoadPath()
                 End If
@@ -89,10 +79,8 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                                 If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
                                     Dim file As String = video & IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))
-                                    Dim bnr As String
-                                    bnr = file
 
-                                    mediaWindow.InnerHtml = "<video id='videot'  controls autoplay loop> <source src='" & System.Web.HttpUtility.HtmlAttributeEncode(bnr) & "' >"
+                                    mediaWindow.InnerHtml = "<video id='videot'  controls autoplay loop> <source src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "' >"
                                 Else
 
                                     Dim file As String = IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))
@@ -110,14 +98,13 @@ Partial Public Class DisplaySystem_TVFullScreen
                         Else
                             StartTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                             EndTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
-                            currdatetime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
-                            If (StartTime <= EndTime And currdatetime >= StartTime And currdatetime <= EndTime) Or (StartTime > EndTime And (currdatetime >= StartTime Or currdatetime <= EndTime)) Then
+                            CurrentTime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
+                            If (StartTime <= EndTime And CurrentTime >= StartTime And CurrentTime <= EndTime) Or (StartTime > EndTime And (CurrentTime >= StartTime Or CurrentTime <= EndTime)) Then
 
 
                                 If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
                                     Dim file As String = video & IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))
-                                    Dim bnr As String = file
-                                    mediaWindow.InnerHtml = "<video id='videot' controls autoplay loop> <source src='" & System.Web.HttpUtility.HtmlAttributeEncode(bnr) & "' >"
+                                    mediaWindow.InnerHtml = "<video id='videot' controls autoplay loop> <source src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "' >"
                                 Else
 
                                     Dim file As String = IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))
@@ -135,21 +122,18 @@ Partial Public Class DisplaySystem_TVFullScreen
                             End If
                         End If
 
-                        ' Section Type
 
                     ElseIf dtvideomedia.Rows(dr)("TSC_DISPLAYIN") = "SD" Then
 
-                        If dtvideomedia.Rows(dr)("MH_CODE").ToString() = HoCode And dtvideomedia.Rows(dr)("TDN_SLNO").ToString() = strSelectedtList Then
+                        If dtvideomedia.Rows(dr)("MH_CODE").ToString() = HoCode And dtvideomedia.Rows(dr)("TDN_SLNO").ToString() = slno Then
                             If dtvideomedia.Rows(dr)("TSC_SCHTYPE") = "P" Then
                                 If (Date.Now >= CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME"))) And (Date.Now <= CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME"))) Then
 
 
                                     If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
                                         Dim file As String = video & IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))
-                                        Dim bnr As String
-                                        bnr = file
 
-                                        mediaWindow.InnerHtml = "<video id='videot'  autoplay loop controls> <source src='" & System.Web.HttpUtility.HtmlAttributeEncode(bnr) & "' >"
+                                        mediaWindow.InnerHtml = "<video id='videot'  autoplay loop controls> <source src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "' >"
 
                                     Else
                                         Dim file As String = IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))
@@ -166,8 +150,8 @@ Partial Public Class DisplaySystem_TVFullScreen
                             Else
                                 StartTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                                 EndTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
-                                currdatetime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
-                                If (StartTime <= EndTime And currdatetime >= StartTime And currdatetime <= EndTime) Or (StartTime > EndTime And (currdatetime >= StartTime Or currdatetime <= EndTime)) Then
+                                CurrentTime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
+                                If (StartTime <= EndTime And CurrentTime >= StartTime And CurrentTime <= EndTime) Or (StartTime > EndTime And (CurrentTime >= StartTime Or CurrentTime <= EndTime)) Then
 
 
                                     If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
@@ -200,10 +184,8 @@ Partial Public Class DisplaySystem_TVFullScreen
                                     Dim strFilepath As String = Server.MapPath("~") & "/TV/Videos/cylaza.mp4"
                                     If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
                                         Dim file As String = video & IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))
-                                        Dim bnr As String
-                                        bnr = file
 
-                                        mediaWindow.InnerHtml = "<video id='videot' autoplay loop controls> <source src='" & System.Web.HttpUtility.HtmlAttributeEncode(bnr) & "' >"
+                                        mediaWindow.InnerHtml = "<video id='videot' autoplay loop controls> <source src='" & System.Web.HttpUtility.HtmlAttributeEncode(file) & "' >"
 
                                     Else
                                         Dim file As String = IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))
@@ -220,8 +202,8 @@ Partial Public Class DisplaySystem_TVFullScreen
                             Else
                                 StartTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_STARTTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
                                 EndTime = CDate(CDate(dtvideomedia.Rows(dr)("TSD_ENDTIME")).ToString("HH:mm", CultureInfo.InvariantCulture))
-                                currdatetime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
-                                If (StartTime <= EndTime And currdatetime >= StartTime And currdatetime <= EndTime) Or (StartTime > EndTime And (currdatetime >= StartTime Or currdatetime <= EndTime)) Then
+                                CurrentTime = DateTime.Now.ToString("HH:mm", CultureInfo.InvariantCulture)
+                                If (StartTime <= EndTime And CurrentTime >= StartTime And CurrentTime <= EndTime) Or (StartTime > EndTime And (CurrentTime >= StartTime Or CurrentTime <= EndTime)) Then
 
                                     If dtvideomedia.Rows(dr)("TSC_FILETYPE") = "F" Then
                                         Dim file As String = video & IIf(IsDBNull(dtvideomedia.Rows(dr)("TSC_FILENAME")), "", dtvideomedia.Rows(dr)("TSC_FILENAME"))

@@ -89,7 +89,6 @@ Partial Public Class DisplaySystem_TVFullScreen
                 _genFun.RunScript(Me, "changeTitle();", True)
 
             Catch ex As Exception
-                Dim _genFun As New GenFunction
                 _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             End Try
         End If
@@ -103,7 +102,6 @@ Partial Public Class DisplaySystem_TVFullScreen
 
     Private Sub fillsession()
         Try
-            Dim _TVDisplayBll As New Cylaza.Mediware.CAS.Domain.TVDisplaySystemBLL
             If Request.QueryString("Slno") <> "" Then
                 Session("Slno") = Request.QueryString("Slno")
                 If Request.QueryString("Slno") <> "" Then
