@@ -4,7 +4,7 @@ Partial Public Class DisplaySystem_TVFullScreen
     Inherits System.Web.UI.Page
 
 
-#Region " Page Variable Declaration "
+#Region " OP Reception "
 
     ''' <summary>
     ''' Builds the token panels for the screen numbered by Session("Slno"). It announces the newest
@@ -12,21 +12,20 @@ Partial Public Class DisplaySystem_TVFullScreen
     ''' </summary>
     Private Sub fillgridOPRecp()
 
-        Dim ltTokenTextew As String = ""
-        Dim LiScntRwStr As Integer = 0
-        Dim TabNm As String
+        Dim sTable As String = ""
+        Dim index As Integer = 0
+        Dim slno As String
         Dim dtDisplayUnit As DataTable = New DataTable
 
-        Dim prvEnterTime As String = ""
+        Dim shownCalls As String = ""
         Dim Token, roomname As String
-        TabNm = ""
-        TabNm = Session("Slno")
+        slno = Session("Slno")
         Token = ""
         roomname = ""
         ' Session("Slno") must hold a numeric screen number, or CInt throws before anything is
         ' rendered.
-        dtDisplayUnit = _TVDisplayBll.LoadDisplayUnit(Session("HoCode"), CInt(TabNm))
-        Dim tvresult As DataTable = _TVDisplayBll.GetOPCallsDisplay(Session("HoCode"), TabNm)
+        dtDisplayUnit = _TVDisplayBll.LoadDisplayUnit(Session("HoCode"), CInt(slno))
+        Dim tvresult As DataTable = _TVDisplayBll.GetOPCallsDisplay(Session("HoCode"), slno)
 
         ' Without a display-unit row the panel, ticker and hidden fields are left exactly as they
         ' were.
@@ -35,60 +34,60 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                 ' A null or zero TDN_NOTOKENS never matches the exit check below, so every
                 ' returned call is shown.
-                Dim catqty As Integer = 0
+                Dim Nooftokens As Integer = 0
                 If Not IsDBNull(dtDisplayUnit.Rows(0)("TDN_NOTOKENS")) Then
-                    catqty = CInt(dtDisplayUnit.Rows(0)("TDN_NOTOKENS"))
+                    Nooftokens = CInt(dtDisplayUnit.Rows(0)("TDN_NOTOKENS"))
                 End If
 
 
                 ' Newest call first, so row 0 is the call that gets announced and blinked.
                 tvresult = tvresult.Select("", "TTD_CALLTIME DESC").CopyToDataTable
 
-                Dim tokens As String = _genFun.GetConfiguration("QMSTokenGenerateType")
+                Dim tokenGenerateType As String = _genFun.GetConfiguration("QMSTokenGenerateType")
 
-                For LiScntRwStr = 0 To tvresult.Rows.Count - 1
+                For index = 0 To tvresult.Rows.Count - 1
 
                     ' Under "S" or "SVI" the numeric TokenNumber is shown. Otherwise TTN_TOKEN is
                     ' shown with hyphens and spaces removed, e.g. "A - 12" becomes "A12".
-                    If tokens = "S" Or tokens = "SVI" Then
-                        Token = tvresult.Rows(LiScntRwStr)("TokenNumber").ToString()
+                    If tokenGenerateType = "S" Or tokenGenerateType = "SVI" Then
+                        Token = tvresult.Rows(index)("TokenNumber").ToString()
                     Else
-                        Token = tvresult.Rows(LiScntRwStr)("TTN_TOKEN").ToString.Replace("-", "").Replace(" ", "")
+                        Token = tvresult.Rows(index)("TTN_TOKEN").ToString.Replace("-", "").Replace(" ", "")
                     End If
 
 
                     ' Token plus call count for each row up to the display limit. A recall changes
                     ' NoOfcalls and so also triggers a new announcement.
-                    prvEnterTime = prvEnterTime & tvresult.Rows(LiScntRwStr)("TTN_TOKEN") & tvresult.Rows(LiScntRwStr)("NoOfcalls")
+                    shownCalls = shownCalls & tvresult.Rows(index)("TTN_TOKEN") & tvresult.Rows(index)("NoOfcalls")
 
 
                     ' The signature is still built when token view is off, so the announcement
                     ' still fires.
                     If (dtDisplayUnit.Rows(0)("TDC_TOKENVIEW") = "Y") Then
 
-                        ltTokenTextew = ltTokenTextew + "<div id='clsOPTokenDetails" + System.Web.HttpUtility.HtmlEncode(Token) + "' class='MainDiv OPMainDiv changeHeightOP' >"
+                        sTable = sTable + "<div id='clsOPTokenDetails" + System.Web.HttpUtility.HtmlEncode(Token) + "' class='MainDiv OPMainDiv changeHeightOP' >"
 
-                        ltTokenTextew = ltTokenTextew + "<div  id='TokenViewDiv'  style='float:left;' class='TokenViewDiv TokenViewOP'>"
+                        sTable = sTable + "<div  id='TokenViewDiv'  style='float:left;' class='TokenViewDiv TokenViewOP'>"
 
-                        If Not IsDBNull(tvresult.Rows(LiScntRwStr)("TTN_TOKEN")) Then
-                            ltTokenTextew = ltTokenTextew + "<div  id='divTKview' class='DispTokenID changesizeOP'>"
-                            ltTokenTextew = ltTokenTextew + System.Web.HttpUtility.HtmlEncode(Token)
-                            ltTokenTextew = ltTokenTextew + "</div>"
+                        If Not IsDBNull(tvresult.Rows(index)("TTN_TOKEN")) Then
+                            sTable = sTable + "<div  id='divTKview' class='DispTokenID changesizeOP'>"
+                            sTable = sTable + System.Web.HttpUtility.HtmlEncode(Token)
+                            sTable = sTable + "</div>"
                             VText.Value = " "
                             'speak content
 
 
                             If (dtDisplayUnit.Rows(0)("TDC_TOKENSPEECH") = "Y") Then
-                                If tokens = "S" Then
-                                    Token = tvresult.Rows(LiScntRwStr)("TokenNumber").ToString()
+                                If tokenGenerateType = "S" Then
+                                    Token = tvresult.Rows(index)("TokenNumber").ToString()
                                     ' Longer numbers are spaced out so each digit is read
                                     ' separately, e.g. 123 is spoken as "1 2 3".
                                     If Token.Length > 2 Then
-                                        For lolo As Integer = 0 To Token.Length - 1
+                                        For digit As Integer = 0 To Token.Length - 1
                                             If VText.Value <> "" Then
                                                 VText.Value = VText.Value + " "
                                             End If
-                                            VText.Value = VText.Value & Token.Substring(lolo, 1)
+                                            VText.Value = VText.Value & Token.Substring(digit, 1)
                                         Next
                                         VText.Value = "Token Number " & VText.Value
                                     Else
@@ -105,24 +104,24 @@ Partial Public Class DisplaySystem_TVFullScreen
                             End If
                         End If
 
-                        ltTokenTextew = ltTokenTextew + "</div>"
+                        sTable = sTable + "</div>"
 
-                        ltTokenTextew = ltTokenTextew + "<div id='' style='float:left;' class='RoomDiv ChangeRoomOP'>"
+                        sTable = sTable + "<div id='' style='float:left;' class='RoomDiv ChangeRoomOP'>"
                         If dtDisplayUnit.Rows(0)("TDC_PCALLROOM") = "Y" Then
-                            If Not IsDBNull(tvresult.Rows(LiScntRwStr)("ROOMNAME")) Then
-                                ltTokenTextew = ltTokenTextew + "<div id='ptRoom' class='DispDivRoom changesizeOP'>"
-                                ltTokenTextew = ltTokenTextew + System.Web.HttpUtility.HtmlEncode(StrConv(tvresult.Rows(LiScntRwStr)("ROOMNAME").ToString(), VbStrConv.ProperCase))
-                                ltTokenTextew = ltTokenTextew + "</div>"
+                            If Not IsDBNull(tvresult.Rows(index)("ROOMNAME")) Then
+                                sTable = sTable + "<div id='ptRoom' class='DispDivRoom changesizeOP'>"
+                                sTable = sTable + System.Web.HttpUtility.HtmlEncode(StrConv(tvresult.Rows(index)("ROOMNAME").ToString(), VbStrConv.ProperCase))
+                                sTable = sTable + "</div>"
 
                             End If
                         End If
 
-                        ltTokenTextew = ltTokenTextew + "</div>"
-                        ltTokenTextew = ltTokenTextew + "</div>"
+                        sTable = sTable + "</div>"
+                        sTable = sTable + "</div>"
 
                     End If
 
-                    If ltTokenTextew <> "" Then
+                    If sTable <> "" Then
                         If hdnfontperc.Value <> "" Then
                             Dim fontSize As Decimal
                             ' Invariant culture keeps "24.5" as "24.5px" whatever the server
@@ -135,18 +134,18 @@ Partial Public Class DisplaySystem_TVFullScreen
                     End If
 
 
-                    ' Stops after catqty panels, so no clearing div follows the last one.
-                    If LiScntRwStr + 1 = catqty Then
+                    ' Stops after Nooftokens panels, so no clearing div follows the last one.
+                    If index + 1 = Nooftokens Then
                         Exit For
                     End If
-                    ltTokenTextew = ltTokenTextew + "  <div class='clear' ></div>"
+                    sTable = sTable + "  <div class='clear' ></div>"
 
 
                 Next
 
                 Dim scrolltokenid As String = ""
 
-                If tokens = "S" Or tokens = "SVI" Then
+                If tokenGenerateType = "S" Or tokenGenerateType = "SVI" Then
                     scrolltokenid = tvresult.Rows(0)("TokenNumber").ToString()
                 Else
                     scrolltokenid = tvresult.Rows(0)("TTN_TOKEN").ToString.Replace("-", "").Replace(" ", "")
@@ -154,7 +153,7 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                 ' The hidden field carries the last signature across postbacks, so an unchanged
                 ' list is not announced again.
-                If prvEnterTime <> prvNRToken.Value Then
+                If shownCalls <> prvNRToken.Value Then
                     ' Encoded because both values sit inside single-quoted JavaScript literals.
                     Dim jsTokenId As String = System.Web.HttpUtility.JavaScriptStringEncode(scrolltokenid)
                     Dim jsRoomName As String = System.Web.HttpUtility.JavaScriptStringEncode(roomname)
@@ -168,7 +167,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                     _genFun.RunScript(Me, "setpageheight();", True)
                     _genFun.RunScript(Me, "$('#clsOPTokenDetails" + jsTokenId + "').addClass('TokenBlink');", False)
                     _genFun.RunScript(Me, "$('#clsOPTokenDetails" + jsTokenId + "').effect('pulsate','10',3000);", False)
-                    prvNRToken.Value = prvEnterTime
+                    prvNRToken.Value = shownCalls
                 End If
                 '==========Blink code ends here=======
 
@@ -177,7 +176,7 @@ Partial Public Class DisplaySystem_TVFullScreen
             End If
 
             ' When no calls are returned this writes an empty string, clearing the panel.
-            divItemSelection.InnerHtml = ltTokenTextew.ToString
+            divItemSelection.InnerHtml = sTable
 
             If dtDisplayUnit.Rows(0)("TDC_SCROLLNEWS") = "Y" Then
                 divScroller.Visible = True
