@@ -21,7 +21,7 @@ Partial Class DisplaySystem_TVFullScreen
         Dim sdispdate As String = ""
         Dim iTotalSlCounter As Integer
 
-        Dim dtHosSetting As New HospitalSettingsDto
+        Dim hosSetting As New HospitalSettingsDto
         Dim bllSetting As New SettingsBLL
 
         Try
@@ -30,11 +30,11 @@ Partial Class DisplaySystem_TVFullScreen
             ' layouts) sets it again.
             needSound = False
 
-            Dim bllDipSystem As New TVDisplaySystemBLL
+            Dim bllDispSystem As New TVDisplaySystemBLL
             Dim dtTokendet As New DataTable
             Dim dtNextTKdet As New DataTable
-            Dim dtnew As New DataTable
-            Dim strToken As String = ""
+            Dim dtBkSlno As New DataTable
+            Dim slno As String = ""
             Dim strPT_Slno As String = ""
             Dim dtFromday As New Date
             ' Today's date is formatted and parsed back with the same dd/MM/yyyy pattern to get
@@ -55,29 +55,29 @@ Partial Class DisplaySystem_TVFullScreen
 
             txtslnos.Value = ""
             fillsession()
-            strToken = Session("Slno")
+            slno = Session("Slno")
             Dim stype As String
-            stype = CStr(Session("type"))
+            stype = Session("type")
             ' OPR displays are handed to fillgridOPRecp and skip everything below, including the
             ' news-ticker settings.
             If Session("type") = "OPR" Then
                 fillgridOPRecp()
             Else
-                dtHosSetting = bllSetting.GetHospitalSettings()
+                hosSetting = bllSetting.GetHospitalSettings()
                 txtslnos.Value = ""
                 ' The doctor filter comes from the request's DoCode, not from sDoCode. sDoCode is
                 ' only used to build the blink selector.
-                dtTokendet = bllDipSystem.LoadTokensinTV(Session("HoCode"), strToken, "", Request("DoCode"))
+                dtTokendet = bllDispSystem.LoadTokensinTV(Session("HoCode"), slno, "", Request("DoCode"))
                 If dtTokendet.Rows.Count > 0 Then
                     _genFun.RunScript(Me, "$('#infodiv').hide();", True)
                     _genFun.RunScript(Me, "setpageheight();", True)
-                    Dim iSpeak_Order As Integer = 0
+                    Dim Nooftokens As Integer = 0
                     ' iTotalSlCounter is still 0 here, so the row cap always comes from the first
                     ' row. With TDN_NOTOKENS 3 and five rows, rows 0 to 2 are drawn and the loop
-                    ' exits. A null or 0 leaves iSpeak_Order at 0, which the exit test below never
+                    ' exits. A null or 0 leaves Nooftokens at 0, which the exit test below never
                     ' matches, so every row is drawn.
                     If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("TDN_NOTOKENS")) Then
-                        iSpeak_Order = dtTokendet.Rows(iTotalSlCounter)("TDN_NOTOKENS")
+                        Nooftokens = dtTokendet.Rows(iTotalSlCounter)("TDN_NOTOKENS")
                     End If
                     ' The LR layout is used only when the first row is LR and it is the only row.
                     ' LR rows mixed with other rows go through the loop below. VB's And evaluates
@@ -121,7 +121,7 @@ Partial Class DisplaySystem_TVFullScreen
                             If Not IsDBNull(dtTokendet.Rows(0)("PTC_PATIENTIMAGENAME")) Then
                                 ' The image path is WebImagePath & "/PatientPhoto/" & file name,
                                 ' HTML-encoded as a whole before it goes into the attribute.
-                                sdispdate = sdispdate & "<img src='" & HttpUtility.HtmlEncode(dtHosSetting.WebImagePath & "/PatientPhoto/" + dtTokendet.Rows(0)("PTC_PATIENTIMAGENAME").ToString()) + "' style='height: 100px;margin-top: -35px;' id='imgPatient'/>"
+                                sdispdate = sdispdate & "<img src='" & HttpUtility.HtmlEncode(hosSetting.WebImagePath & "/PatientPhoto/" + dtTokendet.Rows(0)("PTC_PATIENTIMAGENAME").ToString()) + "' style='height: 100px;margin-top: -35px;' id='imgPatient'/>"
                             Else
                                 sdispdate = sdispdate & "<img src='img/nophoto.png' style='width:70%;height:1%;' id='imgPatient'/>"
                             End If
@@ -220,7 +220,7 @@ Partial Class DisplaySystem_TVFullScreen
                                 If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("CS_CODE")) Then
                                     ' When CS_CODE is null nothing is loaded. dtNextTKdet then
                                     ' stays empty, and the Next Patients block below is left out.
-                                    dtNextTKdet = bllDipSystem.LoadNextTokensinTV(Session("HoCode"), dtTokendet.Rows(iTotalSlCounter)("DO_CODE"), dtTokendet.Rows(iTotalSlCounter)("CS_CODE"), dtTokendet.Rows(iTotalSlCounter)("PT_NO").ToString())
+                                    dtNextTKdet = bllDispSystem.LoadNextTokensinTV(Session("HoCode"), dtTokendet.Rows(iTotalSlCounter)("DO_CODE"), dtTokendet.Rows(iTotalSlCounter)("CS_CODE"), dtTokendet.Rows(iTotalSlCounter)("PT_NO").ToString())
                                 End If
 
                                 If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("PCN_SLNO")) Then
@@ -265,7 +265,7 @@ Partial Class DisplaySystem_TVFullScreen
                                 If dtTokendet.Rows(iTotalSlCounter)("TDC_PPHOTO") = "Y" Then
                                     sdispdate = sdispdate & "<div style='padding:8px'>"
                                     If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("PTC_PATIENTIMAGENAME")) Then
-                                        sdispdate = sdispdate & "<img src='" + HttpUtility.HtmlEncode(dtHosSetting.WebImagePath + "/PatientPhoto/" + dtTokendet.Rows(iTotalSlCounter)("PTC_PATIENTIMAGENAME").ToString()) + "' style='width:50px;' id='imgPatient'/>"
+                                        sdispdate = sdispdate & "<img src='" + HttpUtility.HtmlEncode(hosSetting.WebImagePath + "/PatientPhoto/" + dtTokendet.Rows(iTotalSlCounter)("PTC_PATIENTIMAGENAME").ToString()) + "' style='width:50px;' id='imgPatient'/>"
                                     Else
                                         sdispdate = sdispdate & "<img src='img/nophoto.png' style='width:50px;' id='imgPatient'/>"
                                     End If
@@ -275,13 +275,13 @@ Partial Class DisplaySystem_TVFullScreen
                                 'Tokenview
                                 If dtTokendet.Rows(iTotalSlCounter)("TDC_TOKENVIEW") = "Y" Then
                                     If iShowVisitTypeDetails = 1 Then
-                                        dtnew = bllDipSystem.LoadBkslno(dtTokendet.Rows(iTotalSlCounter)("PT_NO").ToString(), dtTokendet.Rows(iTotalSlCounter)("do_code").ToString(), dtFromday)
+                                        dtBkSlno = bllDispSystem.LoadBkslno(dtTokendet.Rows(iTotalSlCounter)("PT_NO").ToString(), dtTokendet.Rows(iTotalSlCounter)("do_code").ToString(), dtFromday)
                                         ' Prefix "A" when a booking serial above zero exists for
                                         ' this patient, doctor and date, otherwise "W". AndAlso
                                         ' keeps Rows(0) from being read on an empty table. The
                                         ' trailing And does not short-circuit, so the VSN_TOKEN
                                         ' test always runs.
-                                        If dtnew.Rows.Count > 0 AndAlso dtnew.Rows(0)("BK_SLNO") > 0 And Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("VSN_TOKEN")) Then
+                                        If dtBkSlno.Rows.Count > 0 AndAlso dtBkSlno.Rows(0)("BK_SLNO") > 0 And Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("VSN_TOKEN")) Then
                                             ' The class suffix is VSN_TOKEN followed by DO_CODE.
                                             ' For example, token "12" with DO_CODE "D5" gives
                                             ' "pulsetv12D5". The blink script after the loop
@@ -364,12 +364,12 @@ Partial Class DisplaySystem_TVFullScreen
                                             sdispdate = sdispdate & "<div style='float:right;' class='np2'>"
                                         End If
                                         If iShowVisitTypeDetails = 1 Then
-                                            dtnew = bllDipSystem.LoadBkslno(dr("PT_NO").ToString(), dtTokendet.Rows(iTotalSlCounter)("do_code").ToString(), dtFromday)
+                                            dtBkSlno = bllDispSystem.LoadBkslno(dr("PT_NO").ToString(), dtTokendet.Rows(iTotalSlCounter)("do_code").ToString(), dtFromday)
                                             ' The DBNull test here is on the next patient's
                                             ' VSN_TOKEN, the token shown. The PID and name flags
                                             ' below are taken from the called row, not from the
                                             ' next-patient row.
-                                            If dtnew.Rows.Count > 0 AndAlso dtnew.Rows(0)("BK_SLNO") > 0 And Not IsDBNull(dr("VSN_TOKEN")) Then
+                                            If dtBkSlno.Rows.Count > 0 AndAlso dtBkSlno.Rows(0)("BK_SLNO") > 0 And Not IsDBNull(dr("VSN_TOKEN")) Then
                                                 sdispdate = sdispdate & "<div id='divTKview' style='' class='npnumber'>"
                                                 sdispdate = sdispdate & "A" & HttpUtility.HtmlEncode(dr("VSN_TOKEN").ToString())
                                                 sdispdate = sdispdate & "</div>"
@@ -444,7 +444,7 @@ Partial Class DisplaySystem_TVFullScreen
                                 If dtTokendet.Rows(iTotalSlCounter)("TDC_PPHOTO") = "Y" Then
                                     sdispdate = sdispdate & "<div style='float:left;'>"
                                     If Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("PTC_PATIENTIMAGENAME")) Then
-                                        sdispdate = sdispdate & "<img src='" + HttpUtility.HtmlEncode(dtHosSetting.WebImagePath + "/PatientPhoto/" + dtTokendet.Rows(iTotalSlCounter)("PTC_PATIENTIMAGENAME").ToString()) + "' style='width:50px;' id='imgPatient'/>"
+                                        sdispdate = sdispdate & "<img src='" + HttpUtility.HtmlEncode(hosSetting.WebImagePath + "/PatientPhoto/" + dtTokendet.Rows(iTotalSlCounter)("PTC_PATIENTIMAGENAME").ToString()) + "' style='width:50px;' id='imgPatient'/>"
                                     Else
                                         sdispdate = sdispdate & "<img src='img/nophoto.png' style='width:50px;' id='imgPatient'/>"
                                     End If
@@ -454,8 +454,8 @@ Partial Class DisplaySystem_TVFullScreen
 
                                 If dtTokendet.Rows(iTotalSlCounter)("TDC_TOKENVIEW") = "Y" Then
                                     If iShowVisitTypeDetails = 1 Then
-                                        dtnew = bllDipSystem.LoadBkslno(dtTokendet.Rows(iTotalSlCounter)("PT_NO").ToString(), dtTokendet.Rows(iTotalSlCounter)("do_code").ToString(), dtFromday)
-                                        If dtnew.Rows.Count > 0 AndAlso dtnew.Rows(0)("BK_SLNO") > 0 And Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("VSN_TOKEN")) Then
+                                        dtBkSlno = bllDispSystem.LoadBkslno(dtTokendet.Rows(iTotalSlCounter)("PT_NO").ToString(), dtTokendet.Rows(iTotalSlCounter)("do_code").ToString(), dtFromday)
+                                        If dtBkSlno.Rows.Count > 0 AndAlso dtBkSlno.Rows(0)("BK_SLNO") > 0 And Not IsDBNull(dtTokendet.Rows(iTotalSlCounter)("VSN_TOKEN")) Then
                                             sdispdate = sdispdate & "<div id='divTKview' class='DispTokenID'>"
                                             sdispdate = sdispdate & "A" & HttpUtility.HtmlEncode(dtTokendet.Rows(iTotalSlCounter)("VSN_TOKEN").ToString())
                                             sdispdate = sdispdate & "</div>"
@@ -516,9 +516,9 @@ Partial Class DisplaySystem_TVFullScreen
                                 sdispdate = sdispdate & "</div>" 'MainDiv -- whole div
                                 sdispdate = sdispdate & "<div style='height:5px;background-color:white;'></div>"
                             End If
-                            ' Stops once the number of rows drawn equals iSpeak_Order, e.g. after
+                            ' Stops once the number of rows drawn equals Nooftokens, e.g. after
                             ' the third row when it is 3. A value of 0 never matches.
-                            If iTotalSlCounter + 1 = iSpeak_Order Then
+                            If iTotalSlCounter + 1 = Nooftokens Then
                                 Exit For
                             End If
                         Next
@@ -562,7 +562,7 @@ Partial Class DisplaySystem_TVFullScreen
                     divItemSelection.InnerHtml = "<div></div>"
                 End If
                 _dt.Clear()
-                _dt = bllDipSystem.LoadDisplayUnit(Session("HoCode"), strToken)
+                _dt = bllDispSystem.LoadDisplayUnit(Session("HoCode"), slno)
 
                 ' Rows(0) needs LoadDisplayUnit to return at least one row. An empty table throws
                 ' into the Catch after the token HTML has already been set. Only "Y" shows the
