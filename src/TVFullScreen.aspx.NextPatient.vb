@@ -21,7 +21,7 @@ Partial Public Class DisplaySystem_TVFullScreen
     Private Sub fillGridNextPatient(Optional sToken As String = "", Optional sDoCode As String = "")
         Dim sTable As String = ""
         Dim i As Integer = 0
-        Dim corporateinfo As New Cylaza.Mediware.CAS.Core.HospitalSettingsDto
+        Dim hosSetting As New Cylaza.Mediware.CAS.Core.HospitalSettingsDto
         Dim _SettingsBLL As New Cylaza.Mediware.CAS.Domain.SettingsBLL
         Try
             ' needSound is reset on every call, so only a change detected below can turn it on.
@@ -31,19 +31,19 @@ Partial Public Class DisplaySystem_TVFullScreen
             Dim dtList As New DataTable
             Dim dtListNext As New DataTable
             Dim dtBkSlno As New DataTable
-            Dim sValue As String = ""
-            Dim ptid As String
+            Dim slno As String = ""
+            Dim strType As String
             Dim sSlnos As String = ""
             Dim fromDateNow As DateTime
-            Dim fm As String
+            Dim strDt As String
 
             Dim showvisit As Integer
 
             ' The invariant culture keeps this string in dd/MM/yyyy whatever the server culture
             ' is, so it matches the format passed to ConvertToDate. fromDateNow is the date the
             ' booking lookups use.
-            fm = DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)
-            If Not _genFun.ConvertToDate(fm, fromDateNow, "dd/MM/yyyy") Then
+            strDt = DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)
+            If Not _genFun.ConvertToDate(strDt, fromDateNow, "dd/MM/yyyy") Then
                 Throw New System.Exception("Invalid From Date")
             End If
             showvisit = 0
@@ -58,8 +58,8 @@ Partial Public Class DisplaySystem_TVFullScreen
             ' fillsession must run first, because Slno and type are read from the session right
             ' after it.
             Call fillsession()
-            sValue = Session("Slno")
-            ptid = Session("type")
+            slno = Session("Slno")
+            strType = Session("type")
             ' OPR display units are rendered by fillgridOPRecp. Exit Try skips everything below,
             ' including the scrolling-news setup.
             If Session("type") = "OPR" Then
@@ -67,9 +67,9 @@ Partial Public Class DisplaySystem_TVFullScreen
                 Exit Try
 
             End If
-            corporateinfo = _SettingsBLL.GetHospitalSettings()
+            hosSetting = _SettingsBLL.GetHospitalSettings()
             txtslnos.Value = ""
-            dtList = _TVDisplaySystemBLL.LoadTokensinTV(Session("HoCode"), sValue, "", Request("DoCode"))
+            dtList = _TVDisplaySystemBLL.LoadTokensinTV(Session("HoCode"), slno, "", Request("DoCode"))
             If dtList.Rows.Count > 0 Then
                 _genFun.RunScript(Me, "$('#infodiv').hide();", True)
 
@@ -128,7 +128,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                         ' URL is HTML-encoded for the attribute. A null image name falls back to
                         ' img/nophoto.png.
                         If Not IsDBNull(dtList.Rows(0)("PTC_PATIENTIMAGENAME")) Then
-                            sTable = sTable & "<img src='" & Server.HtmlEncode(corporateinfo.WebImagePath & "/PatientPhoto/" & dtList.Rows(0)("PTC_PATIENTIMAGENAME").ToString()) & "' style='height: 100px;margin-top: -35px;' id='imgPatient'/>"
+                            sTable = sTable & "<img src='" & Server.HtmlEncode(hosSetting.WebImagePath & "/PatientPhoto/" & dtList.Rows(0)("PTC_PATIENTIMAGENAME").ToString()) & "' style='height: 100px;margin-top: -35px;' id='imgPatient'/>"
                         Else
                             sTable = sTable & "<img src='img/nophoto.png' style='width:70%;height:1%;' id='imgPatient'/>"
                         End If
@@ -281,7 +281,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                             If dtList.Rows(i)("TDC_PPHOTO") = "Y" Then
                                 sTable = sTable & "<div style='padding:8px'>"
                                 If Not IsDBNull(dtList.Rows(i)("PTC_PATIENTIMAGENAME")) Then
-                                    sTable = sTable & "<img src='" & Server.HtmlEncode(corporateinfo.WebImagePath & "/PatientPhoto/" & dtList.Rows(i)("PTC_PATIENTIMAGENAME").ToString()) & "' style='width:50px;' id='imgPatient'/>"
+                                    sTable = sTable & "<img src='" & Server.HtmlEncode(hosSetting.WebImagePath & "/PatientPhoto/" & dtList.Rows(i)("PTC_PATIENTIMAGENAME").ToString()) & "' style='width:50px;' id='imgPatient'/>"
                                 Else
                                     sTable = sTable & "<img src='img/nophoto.png' style='width:50px;' id='imgPatient'/>"
                                 End If
@@ -352,7 +352,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                                 End If
                             End If
                             sTable = sTable & "</div>"
-                            Dim strPRPT As Integer = 0
+                            Dim iCounterNx As Integer = 0
 
                             If dtListNext.Rows.Count > 0 Then
                                 sTable = sTable & "<div style='background-color:#F0F0F0;line-height:30px;' class='next'>Next Patients</div> <div style='background-color:#F0F0F0;float:left;width: 100%;'>"
@@ -361,9 +361,9 @@ Partial Public Class DisplaySystem_TVFullScreen
 
                                     ' The first next patient goes in the np1 div, and every later
                                     ' one goes in an np2 div floated right.
-                                    If strPRPT = 0 Then
+                                    If iCounterNx = 0 Then
                                         sTable = sTable & "<div class='np1'>"
-                                        strPRPT = strPRPT + 1
+                                        iCounterNx = iCounterNx + 1
                                     Else
                                         sTable = sTable & "<div style='float:right;' class='np2'>"
                                     End If
@@ -449,7 +449,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                             If dtList.Rows(i)("TDC_PPHOTO") = "Y" Then
                                 sTable = sTable & "<div style='float:left;'>"
                                 If Not IsDBNull(dtList.Rows(i)("PTC_PATIENTIMAGENAME")) Then
-                                    sTable = sTable & "<img src='" & Server.HtmlEncode(corporateinfo.WebImagePath & "/PatientPhoto/" & dtList.Rows(i)("PTC_PATIENTIMAGENAME").ToString()) & "' style='width:50px;' id='imgPatient'/>"
+                                    sTable = sTable & "<img src='" & Server.HtmlEncode(hosSetting.WebImagePath & "/PatientPhoto/" & dtList.Rows(i)("PTC_PATIENTIMAGENAME").ToString()) & "' style='width:50px;' id='imgPatient'/>"
                                 Else
                                     sTable = sTable & "<img src='img/nophoto.png' style='width:50px;' id='imgPatient'/>"
                                 End If
@@ -579,7 +579,7 @@ Partial Public Class DisplaySystem_TVFullScreen
                 divItemSelection.InnerHtml = "<div></div>"
             End If
             _dt.Clear()
-            _dt = _TVDisplaySystemBLL.LoadDisplayUnit(Session("HoCode"), sValue)
+            _dt = _TVDisplaySystemBLL.LoadDisplayUnit(Session("HoCode"), slno)
             ' Reading Rows(0) needs the display unit to exist. If LoadDisplayUnit returns no row,
             ' the exception goes to the Catch below and the news panels keep their earlier state.
             If _dt.Rows(0)("TDC_SCROLLNEWS") = "Y" Then
