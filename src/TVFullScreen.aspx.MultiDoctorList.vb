@@ -28,7 +28,7 @@ Partial Class DisplaySystem_TVFullScreen
             Dim _dtNextToken As New DataTable
             Dim SlNo As String = ""
             Dim strType As String
-            Dim txt As String = ""
+            Dim sSlnos As String = ""
             txtslnos.Value = ""
             ' Must run before the Session reads below, because Slno, type and HoCode are read
             ' straight from Session.
@@ -48,12 +48,12 @@ Partial Class DisplaySystem_TVFullScreen
                 If _dtToken.Rows.Count > 0 Then
                     _genFun.RunScript(Me, "$('#infodiv').hide();", True)
                     _genFun.RunScript(Me, "setpageheight();", True)
-                    Dim CntRows As Integer = 0
+                    Dim Nooftokens As Integer = 0
                     ' index is still 0 here, so the row limit comes from the first row. When
-                    ' TDN_NOTOKENS is null, CntRows stays 0 and the check at the end of the loop
+                    ' TDN_NOTOKENS is null, Nooftokens stays 0 and the check at the end of the loop
                     ' never matches, so every row is rendered.
                     If Not IsDBNull(_dtToken.Rows(index)("TDN_NOTOKENS")) Then
-                        CntRows = _dtToken.Rows(index)("TDN_NOTOKENS")
+                        Nooftokens = _dtToken.Rows(index)("TDN_NOTOKENS")
                     End If
                     ' The large lab-result layout is used only when the single returned row is of
                     ' type LR. With two or more rows, LR rows go through the multi-row layouts
@@ -171,7 +171,7 @@ Partial Class DisplaySystem_TVFullScreen
                     Else
                         ' The doctor view and next-token view are read from row 0 only. They
                         ' choose one layout for all rows in the loop.
-                        Dim expToken As String = "N"
+                        Dim shwnext As String = "N"
                         Dim ShowDoc As String = ""
                         Dim expReciveToken As String = "N"
                         Dim ShowRecDoc As String = ""
@@ -182,7 +182,7 @@ Partial Class DisplaySystem_TVFullScreen
                         End If
                         If Not IsDBNull(_dtToken.Rows(0)("TDC_OPNEXTTOKENVIEW")) Then
                             If _dtToken.Rows(index)("TDC_OPNEXTTOKENVIEW") = "Y" Then
-                                expToken = "Y"
+                                shwnext = "Y"
                             End If
 
                         End If
@@ -194,7 +194,7 @@ Partial Class DisplaySystem_TVFullScreen
 
                                 ' PCN_SLNO keeps the last serial seen. A different serial sets
                                 ' needSound, and the rows' serials are collected comma-separated
-                                ' in txt, for example "101,102", for txtslnos and
+                                ' in sSlnos, for example "101,102", for txtslnos and
                                 ' Session("SlnoToken").
                                 If Not IsDBNull(_dtToken.Rows(index)("PCN_SLNO")) Then
                                     If PCN_SLNO.Value = _dtToken.Rows(index)("PCN_SLNO").ToString Then
@@ -203,13 +203,13 @@ Partial Class DisplaySystem_TVFullScreen
                                         needSound = True
                                         PCN_SLNO.Value = _dtToken.Rows(index)("PCN_SLNO").ToString
                                     End If
-                                    If Trim(txt) <> "" Then
-                                        txt = txt & "," & _dtToken.Rows(index)("PCN_SLNO").ToString
+                                    If Trim(sSlnos) <> "" Then
+                                        sSlnos = sSlnos & "," & _dtToken.Rows(index)("PCN_SLNO").ToString
                                     Else
-                                        txt = txt & _dtToken.Rows(index)("PCN_SLNO").ToString
+                                        sSlnos = sSlnos & _dtToken.Rows(index)("PCN_SLNO").ToString
                                     End If
-                                    txtslnos.Value = txt.ToString
-                                    Session("SlnoToken") = txt.ToString
+                                    txtslnos.Value = sSlnos
+                                    Session("SlnoToken") = sSlnos
                                 End If
 
                                 ' The header is written once, before the first row. Its columns
@@ -298,7 +298,7 @@ Partial Class DisplaySystem_TVFullScreen
                             Else
                                 ' Next-token layout: one block per room, with that doctor's
                                 ' upcoming patients loaded per row when CS_CODE is present.
-                                If expToken = "Y" Then
+                                If shwnext = "Y" Then
                                     _dtNextToken = New DataTable
                                     If Not IsDBNull(_dtToken.Rows(index)("CS_CODE")) Then
                                         _dtNextToken = objTVDisplaySystemBLL.LoadNextTokensinTV(Session("HoCode"), _dtToken.Rows(index)("DO_CODE"), _dtToken.Rows(index)("CS_CODE"), "")
@@ -310,12 +310,12 @@ Partial Class DisplaySystem_TVFullScreen
                                             needSound = True
                                             PCN_SLNO.Value = _dtToken.Rows(index)("PCN_SLNO").ToString
                                         End If
-                                        If Trim(txt) <> "" Then
-                                            txt = txt & "," & _dtToken.Rows(index)("PCN_SLNO").ToString
+                                        If Trim(sSlnos) <> "" Then
+                                            sSlnos = sSlnos & "," & _dtToken.Rows(index)("PCN_SLNO").ToString
                                         Else
-                                            txt = txt & _dtToken.Rows(index)("PCN_SLNO").ToString
+                                            sSlnos = sSlnos & _dtToken.Rows(index)("PCN_SLNO").ToString
                                         End If
-                                        txtslnos.Value = txt.ToString
+                                        txtslnos.Value = sSlnos
                                         ' hdnPcnSlno accumulates serials across refreshes, so a
                                         ' serial already listed there as a whole entry is not
                                         ' announced again. The list grows by one entry for each
@@ -329,10 +329,10 @@ Partial Class DisplaySystem_TVFullScreen
                                             hdnPcnSlno.Value = hdnPcnSlno.Value & ","
                                         End If
                                         hdnPcnSlno.Value = hdnPcnSlno.Value & _dtToken.Rows(index)("PCN_SLNO").ToString
-                                        ' In the browser, hdnPcnSlno is then set to txt, which
+                                        ' In the browser, hdnPcnSlno is then set to sSlnos, which
                                         ' holds only the serials gathered so far in this render.
-                                        _genFun.RunScript(Me, "$('#hdnPcnSlno').val('" & txt & "');", True)
-                                        _genFun.RunScript(Me, "$('#hdnPcnSlno').val('" & txt & "');", False)
+                                        _genFun.RunScript(Me, "$('#hdnPcnSlno').val('" & sSlnos & "');", True)
+                                        _genFun.RunScript(Me, "$('#hdnPcnSlno').val('" & sSlnos & "');", False)
                                     End If
                                     sMsg = sMsg & "<div class='dr1main' style='overflow:hidden; margin-top: 4px;'>"
                                     sMsg = sMsg & "<div class='drname'>" & HtmlText(StrConv(_dtToken.Rows(index)("TRC_DISPLAYNAME").ToString(), VbStrConv.ProperCase)) & "</div>"
@@ -419,13 +419,13 @@ Partial Class DisplaySystem_TVFullScreen
                                             needSound = True
                                             PCN_SLNO.Value = _dtToken.Rows(index)("PCN_SLNO").ToString
                                         End If
-                                        If Trim(txt) <> "" Then
-                                            txt = txt & "," & _dtToken.Rows(index)("PCN_SLNO").ToString
+                                        If Trim(sSlnos) <> "" Then
+                                            sSlnos = sSlnos & "," & _dtToken.Rows(index)("PCN_SLNO").ToString
                                         Else
-                                            txt = txt & _dtToken.Rows(index)("PCN_SLNO").ToString
+                                            sSlnos = sSlnos & _dtToken.Rows(index)("PCN_SLNO").ToString
                                         End If
-                                        txtslnos.Value = txt.ToString
-                                        Session("SlnoToken") = txt.ToString
+                                        txtslnos.Value = sSlnos
+                                        Session("SlnoToken") = sSlnos
                                     End If
                                     sMsg = sMsg & "<div class='MainDiv' style='overflow:hidden;'>"
                                     If _dtToken.Rows(index)("TDC_PPHOTO") = "Y" Then
@@ -493,7 +493,7 @@ Partial Class DisplaySystem_TVFullScreen
                             End If
                             ' Stops once TDN_NOTOKENS rows are written. With 5 rows and a limit of
                             ' 3, only the first 3 appear.
-                            If index + 1 = CntRows Then Exit For
+                            If index + 1 = Nooftokens Then Exit For
                         Next
                     End If
                     If sMsg <> "" Then
