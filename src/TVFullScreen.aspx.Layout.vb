@@ -11,7 +11,7 @@ Partial Public Class DisplaySystem_TVFullScreen
     ''' </summary>
     Private Sub setDivs()
         Call _genFun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: ", Nothing, "", "")
-        Dim tempTable As New DataTable
+        Dim dtDisplayUnit As New DataTable
         Dim resultTable As New DataTable
         Dim videoPos As String = ""
 
@@ -28,45 +28,45 @@ Partial Public Class DisplaySystem_TVFullScreen
         hdnnewsduration.Value = ""
 
         ' The settings row is chosen by the session's HoCode and Slno.
-        tempTable = _TVDisplayBll.LoadDisplayUnit(Session("HoCode"), Session("Slno"))
+        dtDisplayUnit = _TVDisplayBll.LoadDisplayUnit(Session("HoCode"), Session("Slno"))
 
-        If tempTable.Rows.Count > 0 Then
+        If dtDisplayUnit.Rows.Count > 0 Then
             ' AndAlso skips the comparison when the column is DBNull. A stored value of 25 becomes
             ' 25000, and a null, zero or negative value falls back to 40000.
-            If Not IsDBNull(tempTable.Rows(0)("TDN_MSGSCROLLDURATION")) AndAlso tempTable.Rows(0)("TDN_MSGSCROLLDURATION") > 0 Then
-                hdnnewsduration.Value = tempTable.Rows(0)("TDN_MSGSCROLLDURATION") * 1000
+            If Not IsDBNull(dtDisplayUnit.Rows(0)("TDN_MSGSCROLLDURATION")) AndAlso dtDisplayUnit.Rows(0)("TDN_MSGSCROLLDURATION") > 0 Then
+                hdnnewsduration.Value = dtDisplayUnit.Rows(0)("TDN_MSGSCROLLDURATION") * 1000
             Else
                 hdnnewsduration.Value = "40000"
             End If
-            If Not IsDBNull(tempTable.Rows(0)("TDN_DOCTORSCROLLDURATION")) AndAlso tempTable.Rows(0)("TDN_DOCTORSCROLLDURATION") > 0 Then
-                hdndrleaveduration.Value = tempTable.Rows(0)("TDN_DOCTORSCROLLDURATION") * 1000
+            If Not IsDBNull(dtDisplayUnit.Rows(0)("TDN_DOCTORSCROLLDURATION")) AndAlso dtDisplayUnit.Rows(0)("TDN_DOCTORSCROLLDURATION") > 0 Then
+                hdndrleaveduration.Value = dtDisplayUnit.Rows(0)("TDN_DOCTORSCROLLDURATION") * 1000
             Else
                 hdndrleaveduration.Value = "40000"
             End If
             ' Any value other than "Y" turns scrolling off.
-            If tempTable.Rows(0)("TDC_SCROLLNEWS") = "Y" Then
+            If dtDisplayUnit.Rows(0)("TDC_SCROLLNEWS") = "Y" Then
                 hdnscrollnews.Value = "Y"
             Else
                 hdnscrollnews.Value = "N"
 
             End If
-            If tempTable.Rows(0)("tdc_showheader") = "Y" Then
+            If dtDisplayUnit.Rows(0)("tdc_showheader") = "Y" Then
                 divhead.Visible = True
-                If Not IsDBNull(tempTable.Rows(0)("TDC_DISPLAYTITLE")) Then
-                    divTitle.InnerText = tempTable.Rows(0)("TDC_DISPLAYTITLE")
+                If Not IsDBNull(dtDisplayUnit.Rows(0)("TDC_DISPLAYTITLE")) Then
+                    divTitle.InnerText = dtDisplayUnit.Rows(0)("TDC_DISPLAYTITLE")
                 End If
             Else
                 divhead.Visible = False
             End If
 
-            If tempTable.Rows(0)("TDC_VIDEODISPLAY") = "Y" Then
+            If dtDisplayUnit.Rows(0)("TDC_VIDEODISPLAY") = "Y" Then
                 hdnvideodispyn.Value = "Y"
                 ' Null columns become empty strings, so the hidden inputs and styles below get
                 ' blank values.
-                videoPos = If(Not IsDBNull(tempTable.Rows(0)("TDC_VIDEOPOS")), tempTable.Rows(0)("TDC_VIDEOPOS"), "")
-                videoWidthPerc = If(Not IsDBNull(tempTable.Rows(0)("TDN_VIDEOWIDTHPERC")), tempTable.Rows(0)("TDN_VIDEOWIDTHPERC"), "")
-                videoHeightPerc = If(Not IsDBNull(tempTable.Rows(0)("TDN_VIDEOHEIGHTPERC")), tempTable.Rows(0)("TDN_VIDEOHEIGHTPERC"), "")
-                fontsizePerc = If(Not IsDBNull(tempTable.Rows(0)("TDN_FONTSIZEPROPORTION")), tempTable.Rows(0)("TDN_FONTSIZEPROPORTION"), "")
+                videoPos = If(Not IsDBNull(dtDisplayUnit.Rows(0)("TDC_VIDEOPOS")), dtDisplayUnit.Rows(0)("TDC_VIDEOPOS"), "")
+                videoWidthPerc = If(Not IsDBNull(dtDisplayUnit.Rows(0)("TDN_VIDEOWIDTHPERC")), dtDisplayUnit.Rows(0)("TDN_VIDEOWIDTHPERC"), "")
+                videoHeightPerc = If(Not IsDBNull(dtDisplayUnit.Rows(0)("TDN_VIDEOHEIGHTPERC")), dtDisplayUnit.Rows(0)("TDN_VIDEOHEIGHTPERC"), "")
+                fontsizePerc = If(Not IsDBNull(dtDisplayUnit.Rows(0)("TDN_FONTSIZEPROPORTION")), dtDisplayUnit.Rows(0)("TDN_FONTSIZEPROPORTION"), "")
 
 
                 ' The raw settings are passed through hidden inputs as well as being applied as
