@@ -39,7 +39,7 @@ Partial Class DisplaySystem_TVFullScreen
             ' shows up, so a screen that is merely refreshed does not replay the call sound.
             needSound = False
 
-            Dim vHoCode As String = CType(Session("HoCode"), String)
+            Dim vHoCode As String = Session("HoCode")
             Dim _TVDisplaySystemBLL As New TVDisplaySystemBLL
 
             Dim dt As New DataTable
@@ -64,7 +64,7 @@ Partial Class DisplaySystem_TVFullScreen
             ' the session it fills.
             Call fillsession()
             slno = Session("Slno")
-            typ = (Session("type"))
+            typ = Session("type")
 
             ' OPR screens are drawn entirely by fillgridOPRecp. Everything below, including the
             ' scroller setup, is skipped for them.
@@ -76,7 +76,7 @@ Partial Class DisplaySystem_TVFullScreen
 
                 vHospitalSettings = _SettingsBLL.GetHospitalSettings()
                 txtslnos.Value = ""
-                dt = _TVDisplaySystemBLL.LoadTokensinTV(CType(Session("HoCode"), String), slno, "", "")
+                dt = _TVDisplaySystemBLL.LoadTokensinTV(Session("HoCode"), slno, "", "")
 
                 If dt.Rows.Count > 0 Then
 
@@ -406,7 +406,7 @@ Partial Class DisplaySystem_TVFullScreen
                                 ' next patients.
                                 dtnext = New DataTable
                                 If Not IsDBNull(dt.Rows(count)("CS_CODE")) Then
-                                    dtnext = _TVDisplaySystemBLL.LoadNextTokensinTV(CType(Session("HoCode"), String), dt.Rows(count)("DO_CODE"), dt.Rows(count)("CS_CODE"), "")
+                                    dtnext = _TVDisplaySystemBLL.LoadNextTokensinTV(Session("HoCode"), dt.Rows(count)("DO_CODE"), dt.Rows(count)("CS_CODE"), "")
                                 End If
 
                                 If Not IsDBNull(dt.Rows(count)("PCN_SLNO")) Then
@@ -481,7 +481,7 @@ Partial Class DisplaySystem_TVFullScreen
 
                                 'next
 
-                                Dim blnNxt As Integer = 0
+                                Dim iCounterNx As Integer = 0
 
                                 ' The "Next Patients" block is drawn only when the upcoming list
                                 ' has rows.
@@ -492,9 +492,9 @@ Partial Class DisplaySystem_TVFullScreen
                                     For Each dr As DataRow In dtnext.Rows
                                         ' The first upcoming patient gets class np1. Every later
                                         ' one gets np2, floated right.
-                                        If blnNxt = 0 Then
+                                        If iCounterNx = 0 Then
                                             tbl = tbl + "<div class='np1'>"
-                                            blnNxt = blnNxt + 1
+                                            iCounterNx = iCounterNx + 1
                                         Else
                                             tbl = tbl + "<div style='float:right;' class='np2'>"
                                         End If
@@ -804,7 +804,7 @@ Partial Class DisplaySystem_TVFullScreen
                 ' The display-unit row is loaded whether or not any tokens were found, so the news
                 ' scroller is set even on an empty screen. CInt throws if the session serial is
                 ' not numeric, and the Catch below reports it.
-                _dt = _TVDisplaySystemBLL.LoadDisplayUnit(CType(Session("HoCode"), String), CInt(slno))
+                _dt = _TVDisplaySystemBLL.LoadDisplayUnit(Session("HoCode"), CInt(slno))
                 If _dt.Rows.Count > 0 Then
                     ' Both scroller panels are shown or hidden together. When no display-unit row
                     ' exists they are hidden, just as when the flag is not "Y".
